@@ -1,0 +1,6 @@
+''' <summary>
+''' All controls and window settings are created in InitializeComponent.
+''' </summary>
+Public Class Kundendisplay
+
+End Class
