@@ -78,7 +78,7 @@ namespace DSFinVK
                 LabelAnzeige.Font = new System.Drawing.Font("Verdana", (System.Convert.ToInt32(Width / System.Convert.ToInt32(Height) * 5)));
                 LabelAnzeige.Text = "Fertig."; 
                 LabelAnzeige.Location = new System.Drawing.Point((Width / 2) - LabelAnzeige.Width / 2, (Height / 2) - LabelAnzeige.Height); }));
-            buttonClose.Invoke(new MethodInvoker(() => buttonClose.Visible = true));
+            Invoke(new MethodInvoker(() => buttonClose.Visible = true));
             BackgroundWorkwer1.CancelAsync();
             try
             {
