@@ -284,7 +284,7 @@ Public Class CustomerDisplayController
     ''' acts only on the first call or after KundenDisplayBeenden. Bildschirmnummer counts from 1.
     ''' timeStartDisplay is taken as seconds, so 15 becomes 15000 ms.
     ''' </summary>
-    Public Sub Initialisieren(Bildschirmnummer As Integer, ZeileAnzahl As Integer, Optional timeStartDisplay As Long = 10000)
+    Public Sub Initialisieren(Bildschirmnummer As Integer, ZeileAnzahl As Integer, Optional timeStartDisplay As Long = 10)
         'Das ist die 1. Sub... die immer als erstes ausgeführt werden muss! Somit lege ich gleich hier andere Aktionen fest
 
         If FirstStart = True Then
@@ -1016,7 +1016,7 @@ Public Class CustomerDisplayController
             KundenDisplay.PictureBoxGutenTag.Image = System.Drawing.Bitmap.FromFile(grafik)
         Catch ex As Exception
             Try
-                KundenDisplay.PictureBoxGutenTag.Image = System.Drawing.Bitmap.FromFile(System.Environment.CurrentDirectory & "\displayGrafik.jpg")
+                KundenDisplay.PictureBoxGutenTag.Image = System.Drawing.Bitmap.FromFile(IO.Path.Combine(System.Environment.CurrentDirectory, "displayGrafik.jpg"))
             Catch
             End Try
         End Try
