@@ -470,7 +470,6 @@ namespace CYDENEX
                 {
                     G_KartenTyp = "--";
                 }
-                G_KartenTyp = "--";
                 D_POS = "H5";
             }
             catch (TimException timEx)
