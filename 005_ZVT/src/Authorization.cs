@@ -477,6 +477,7 @@ namespace ZVT
                     {
                         RUECK.ERROR = ERRORCODELISTE.ErrorMessages.Cast<ErrorCode>().Where(error => error.ErrorByte == 1).Select(error => error.ErrorDescription).First();
                     }
+                    RUECK.VORGANGSSTATUS = false;
                     COMPLETION = true;
                     RUECK.BELEGCOMPLETE = true;
                     break;

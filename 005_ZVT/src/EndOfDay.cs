@@ -124,8 +124,8 @@ namespace ZVT
             // messages go out during the entire wait.
             TimeoutTimer.Stop();
 
-            // Walks the status block tag by tag; each case moves i past its value bytes, and the
-            // i++ at the bottom of the loop steps onto the next tag.
+            // Walks the status block tag by tag; each case moves i onto the last byte of its value,
+            // and the for loop's i++ steps onto the next tag.
             if (last[0] == STATUSINFORMATION[0] && last[1] == STATUSINFORMATION[1])
             {
                 int i;
@@ -637,7 +637,6 @@ namespace ZVT
                     {
                         break;
                     }
-                    i++;
                 }
             }
             // Receive FAILED
@@ -654,6 +653,7 @@ namespace ZVT
                     rueck.ERROR = pErrorCodeListe.ErrorMessages.Cast<ErrorCode>().Where(error => error.ErrorByte == 0x01).Select(error => error.ErrorDescription).First();
                 }
                 rueck.VORGANGSSTATUS = false;
+                rueck.BELEGCOMPLETE = true;
                 // The failure is acknowledged before returning so the terminal does not keep
                 // waiting.
                 TCP.Send(OK);

@@ -86,10 +86,10 @@ namespace ZVT
 
                 if (STATUSINFO[0] == STATUSINFORMATION[0] && STATUSINFO[1] == STATUSINFORMATION[1])
                 {
-                    // Walks the status data as tag-value pairs. Each case moves i past the value
-                    // by its fixed or encoded length, and the shared i += 1 at the end steps onto
-                    // the next tag. Tags that are not listed move only one byte. If a skip is
-                    // wrong, every later tag is misread.
+                    // Walks the status data as tag-value pairs. Each case moves i onto the last
+                    // byte of the value by its fixed or encoded length, and the for loop's i++
+                    // steps onto the next tag. Tags that are not listed move only one byte. If a
+                    // skip is wrong, every later tag is misread.
                     for (int i = 0; i < INFOBYTES.Count(); i++)
                     {
                         int Feldlaenge = 0;
@@ -643,7 +643,6 @@ namespace ZVT
                                 i += 1;
                                 break;
                         }
-                        i += 1;
                     }
                     // Confirms the status block to the terminal before the receipt lines are read.
                     TCP.Send(OK);
@@ -697,6 +696,7 @@ namespace ZVT
                     if (BELEGBYTES[0] == COMPLETIOTIONBYTE[0] && BELEGBYTES[1] == COMPLETIOTIONBYTE[1])
                     {
                         COMPLETION = true;
+                        rueck.BELEGCOMPLETE = true;
                     }
                     else if (BELEGBYTES[0] == TRANSACTIONFAILED[0] && BELEGBYTES[1] == TRANSACTIONFAILED[1])
                     {
@@ -718,6 +718,7 @@ namespace ZVT
                         {
                             rueck.ERROR = pErrorCodeList.ErrorMessages.Cast<ErrorCode>().Where(error => error.ErrorByte == 0x01).Select(error => error.ErrorDescription).First();
                         }
+                        rueck.VORGANGSSTATUS = false;
                         COMPLETION = true;
                     }
                     else

@@ -35,6 +35,7 @@ namespace ZVT
             // Frame is command 06 12, then length 7, which covers 3 password bytes, 2 "from" bytes
             // and 2 "to" bytes, so each array must hold at least that many bytes.
             byte[] buffer = { (byte)0x06, (byte)0x12, (byte)0x07, pTerminalPassword[0], pTerminalPassword[1], pTerminalPassword[2], pFrom[0], pFrom[1], pTo[0], pTo[1] };
+            SetTimer();
             rueck.SENDESTATUS = TCP.Send(buffer);
             byte[] receive;
             // The terminal must first answer with exactly 80 00 00; a missing or different reply

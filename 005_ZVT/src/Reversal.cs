@@ -687,6 +687,7 @@ namespace ZVT
                     rueck.ERROR = (pErrorCodeList.ErrorMessages.Cast<ErrorCode>().Where(error => error.ErrorByte == 0x01).Select(error => error.ErrorDescription).First());
 
                 rueck.VORGANGSSTATUS = false;
+                rueck.BELEGCOMPLETE = true;
                 TCP.Send(OK);
                 return rueck;
             }
