@@ -176,10 +176,12 @@ Public Class CustomerDisplayController
                 End If
             Loop
 
-            ' This runs both when the panel has left the screen and when the slide was
-            ' interrupted.
-            TimerPanelPopUp.Stop()
-            KundenDisplay.PanelPopUp.Invoke(Sub() KundenDisplay.PanelPopUp.Hide())
+            ' Only a slide-out that ran to its end stops the timer and hides the panel; after an
+            ' interrupted one the popup stays with the display time that the new item restarted.
+            If PanelDirection = False Then
+                TimerPanelPopUp.Stop()
+                KundenDisplay.PanelPopUp.Invoke(Sub() KundenDisplay.PanelPopUp.Hide())
+            End If
             PanelDirection = True
         End If
         ' CancelAsync throws InvalidOperationException unless WorkerSupportsCancellation is True,

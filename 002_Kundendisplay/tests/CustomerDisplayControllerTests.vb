@@ -180,6 +180,14 @@ Public Class CustomerDisplayControllerTests
         Warten(5000, Function() popup.Location.Y > 0)
         Assert.True(popup.Location.Y > 0)
         Assert.Equal("7,20 EUR", Anzeige.KundenDisplay.LabelKundenGridSummePreis.Text)
+
+        ' A change that comes while the popup slides out after its 10 s shows it again, for the full time.
+        Warten(12000, Function() popup.Location.Y <= 0)
+        Assert.True(popup.Location.Y <= 0)
+        Anzeige.position("1", "3", "Brot", "7,50")
+        Warten(2500)
+        Assert.True(popup.Visible)
+        Assert.Equal("3     Brot     7,50", Anzeige.KundenDisplay.LabelNachricht.Text)
     End Sub
 
     <Fact>
