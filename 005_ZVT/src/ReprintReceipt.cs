@@ -50,6 +50,7 @@ namespace ZVT
                 rueck.VORGANGSSTATUS = false;
                 return rueck;
             }
+            TimeoutTimer.Stop();
 
             do
             {

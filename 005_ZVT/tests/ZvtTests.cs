@@ -140,6 +140,11 @@ namespace ZVT.Tests
             Assert.Equal("True;;N0000020002.fenbenix;0002", zvt.Reprint());
             Assert.Contains("Kartenzahlung EUR 3,00", Beleg("N0000020002.fenbenix"));
             Assert.DoesNotContain("12,50", Beleg("N0000020002.fenbenix"));
+
+            // Once it has returned, it sends no more timer ticks (84 9C 00) to the terminal.
+            string protocol = Beleg("ZVT_Protocol.txt");
+            Thread.Sleep(2500);
+            Assert.Equal(protocol, Beleg("ZVT_Protocol.txt"));
         }
 
         [Fact]

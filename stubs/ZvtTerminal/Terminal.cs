@@ -3,7 +3,7 @@
 // the library sends (registration, authorization, refund, reversal, end of day, diagnosis,
 // turnover reprint, repeat receipt, log-off), skips the ECR's acknowledgements, timer ticks and
 // aborts, and computes every answer from its journal: receipt numbers (BNr) and trace numbers
-// (TA-Nr) count up, reversals take back bookings, the end of day totals its period.
+// (TA-Nr) count up, reversals take back payments, the end of day totals its period.
 // Start: ZvtTerminal.exe [port] [terminal id] [password] [currency code]
 using System;
 using System.Collections.Generic;
@@ -28,7 +28,6 @@ namespace ZvtTerminal
             public long Amount;
             public int Trace;
             public int ReceiptNumber;
-            public bool Reversal;
             public bool Reversed;
         }
 
@@ -181,7 +180,7 @@ namespace ZvtTerminal
                 case 0x31:
                     return data.Skip(11).Take(2).SequenceEqual(currency) ? Book(answer, "Gutschrift", Number(data, 4, 6), null) : Refuse(answer, 0x6F);
                 case 0x30:
-                    Booking original = journal.FirstOrDefault(b => b.ReceiptNumber == Number(data, 4, 2) && !b.Reversal);
+                    Booking original = journal.FirstOrDefault(b => b.ReceiptNumber == Number(data, 4, 2) && b.Kind == "Kartenzahlung");
                     if (original == null || original.Reversed)
                     {
                         return Refuse(answer, original == null ? (byte)0xB5 : (byte)0xB4);
@@ -215,7 +214,7 @@ namespace ZvtTerminal
             {
                 return Refuse(answer, amount == 0 ? (byte)0xC8 : (byte)0xC3);
             }
-            var booking = new Booking { Kind = kind, Amount = amount, Trace = ++trace, ReceiptNumber = ++receiptNumber, Reversal = original != null };
+            var booking = new Booking { Kind = kind, Amount = amount, Trace = ++trace, ReceiptNumber = ++receiptNumber };
             if (original != null)
             {
                 original.Reversed = true;
