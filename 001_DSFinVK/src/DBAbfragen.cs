@@ -123,12 +123,18 @@ namespace DSFinVK
             command.Connection = conn;
             OleDbDataAdapter oleda = new OleDbDataAdapter(command);
             DataTable dtblGrid = new DataTable();
-            conn.Open();
-            oleda.Fill(dtblGrid);
-            conn.Close();
-            conn.Dispose();
-            command.Dispose();
-            oleda.Dispose();
+            try
+            {
+                conn.Open();
+                oleda.Fill(dtblGrid);
+            }
+            finally
+            {
+                conn.Close();
+                conn.Dispose();
+                command.Dispose();
+                oleda.Dispose();
+            }
             // Forces a full, blocking collection after every query.
             Dispose();
             return dtblGrid;
@@ -192,18 +198,24 @@ namespace DSFinVK
 
             command.CommandText = string.Format("SELECT COUNT(Z_KASSE_ID) AS anz FROM {0} WHERE {1}", Table, tmp);
             command.Connection = conn;              
-            conn.Open();
             int anz = 0;
-            using (OleDbDataReader record = command.ExecuteReader())
+            try
             {
-                // The aggregate returns exactly one row.
-                record.Read();
-                anz = int.Parse(record["anz"].ToString());
+                conn.Open();
+                using (OleDbDataReader record = command.ExecuteReader())
+                {
+                    // The aggregate returns exactly one row.
+                    record.Read();
+                    anz = int.Parse(record["anz"].ToString());
                     
+                }
             }
-            conn.Close();
-            conn.Dispose();
-            command.Dispose();
+            finally
+            {
+                conn.Close();
+                conn.Dispose();
+                command.Dispose();
+            }
             Dispose();
             return anz;
         }

@@ -52,13 +52,23 @@ namespace DSFinVK
             GC.WaitForFullGCComplete();
             if (Content.Rows.Cast<DataRow>().Count() != 0)
             {
-                File.AppendAllText(pSaveTo + @"\" + DateiName, string.Join(Environment.NewLine, Content.Rows.Cast<DataRow>().Cast<DataRow>().Select(row => string.Join(";", Content.Columns.Cast<DataColumn>().Cast<DataColumn>().Select(column => row[column.ColumnName])))) + Environment.NewLine, Encoding.UTF8);
+                File.AppendAllText(pSaveTo + @"\" + DateiName, string.Join(Environment.NewLine, Content.Rows.Cast<DataRow>().Cast<DataRow>().Select(row => string.Join(";", Content.Columns.Cast<DataColumn>().Cast<DataColumn>().Select(column => Feld(row[column.ColumnName]))))) + Environment.NewLine, Encoding.UTF8);
             }
             // Leaves an empty file so every expected CSV exists even without rows.
             if (!File.Exists(pSaveTo + @"\" + DateiName)) { File.AppendAllText(pSaveTo + @"\" + DateiName, ""); }
             GC.Collect(3, GCCollectionMode.Forced);
             GC.WaitForFullGCComplete();
 
+        }
+
+        /// <summary>
+        /// A value that holds the separator, a quote or a line break is enclosed in quotes, with its
+        /// quotes doubled: Brot; hell becomes "Brot; hell".
+        /// </summary>
+        private static string Feld(object value)
+        {
+            string text = Convert.ToString(value);
+            return text.IndexOfAny(new[] { ';', '"', '\r', '\n' }) < 0 ? text : "\"" + text.Replace("\"", "\"\"") + "\"";
         }
     }
 }

@@ -76,7 +76,7 @@ namespace DSFinVK
             progressBar1.Invoke(new MethodInvoker(() => progressBar1.Visible = false)); 
             LabelAnzeige.Invoke(new MethodInvoker(() => { 
                 LabelAnzeige.Font = new System.Drawing.Font("Verdana", (System.Convert.ToInt32(Width / System.Convert.ToInt32(Height) * 5)));
-                LabelAnzeige.Text = "Fertig."; 
+                LabelAnzeige.Text = ERR == 0 ? "Fertig." : "Fehler " + ERR + "."; 
                 LabelAnzeige.Location = new System.Drawing.Point((Width / 2) - LabelAnzeige.Width / 2, (Height / 2) - LabelAnzeige.Height); }));
             Invoke(new MethodInvoker(() => buttonClose.Visible = true));
             BackgroundWorkwer1.CancelAsync();
@@ -166,9 +166,19 @@ namespace DSFinVK
                     catch (Exception)
                     {
                         ERR = -3;
+                        // Without its rows the table is not exported, so an older file stays as it is.
+                        continue;
                     }
                     progressBar1.Invoke(new MethodInvoker(() => progressBar1.Value = anz / 2));
-                    ToCSV.export(Names.First(), ref tmp, I_ABLAGEORT, I_LOESCHEN, I_UEBERSCHRIFT);
+                    try
+                    {
+                        ToCSV.export(Names.First(), ref tmp, I_ABLAGEORT, I_LOESCHEN, I_UEBERSCHRIFT);
+                    }
+                    catch (Exception)
+                    {
+                        // A file that can't be written doesn't stop the tables after it.
+                        ERR = -4;
+                    }
                     if (pageSize*page < anz)
                     {
                         progressBar1.Invoke(new MethodInvoker(() => progressBar1.Value = (pageSize * page)));
@@ -225,7 +235,11 @@ namespace DSFinVK
 
                     }
                 }
-                Export();
+                // A wrong password exports nothing and ends the program, as no arguments do.
+                if (Export() == -1)
+                {
+                    Application.Exit();
+                }
             }
             else
             {

@@ -106,8 +106,7 @@ namespace DSFinVK.Tests
             string kasse = Kasse("kasse.db", "INSERT INTO Bonkopf (Z_KASSE_ID, Z_ERSTELLUNG, Z_NR) VALUES ('K1', '2024-03-01', 7);");
             using (Process program = Start("-c0", kasse, "-p", "falsch", "-df", "2024-01-01", "-dt", "2024-12-31", "-ao", output, "-l", "1", "-u", "1"))
             {
-                Assert.False(program.WaitForExit(5000));
-                program.Kill();
+                Assert.True(program.WaitForExit(30000));
             }
             Assert.Empty(Directory.GetFileSystemEntries(output));
 
@@ -115,6 +114,32 @@ namespace DSFinVK.Tests
             {
                 Assert.True(program.WaitForExit(30000));
             }
+        }
+
+        [Fact]
+        public void AFailingTableKeepsItsOldFileAndTheOthersAreExported()
+        {
+            // An older database whose Bonpos lacks GTIN; a folder stands where pa.csv would be written.
+            string kasse = Kasse("kasse.db", "DROP TABLE Bonpos; CREATE TABLE Bonpos (Z_KASSE_ID, Z_ERSTELLUNG, Z_NR, BON_ID);" +
+                "INSERT INTO Bonkopf (Z_KASSE_ID, Z_ERSTELLUNG, Z_NR, BON_ID) VALUES ('K1', '2024-03-01T10:00', 7, 1);" +
+                "INSERT INTO TSE_Transaktionen (Z_KASSE_ID, Z_ERSTELLUNG, Z_NR, BON_ID) VALUES ('K1', '2024-03-01T10:00', 7, 1);");
+            File.WriteAllText(Path.Combine(output, "lines.csv"), "alt");
+            Directory.CreateDirectory(Path.Combine(output, "pa.csv"));
+
+            using (Process program = Start("-c0", kasse, "-p", "CHANGE_ME_PASSWORD", "-df", "2024-01-01", "-dt", "2024-12-31", "-ao", output, "-l", "1", "-u", "1"))
+            {
+                string last = Path.Combine(output, "transactions_tse.csv");
+                for (int i = 0; i < 600 && !(File.Exists(last) && File.ReadAllText(last).Contains("K1")); i++)
+                {
+                    Thread.Sleep(100);
+                }
+                Thread.Sleep(500);
+                program.Kill();
+            }
+
+            Assert.Equal("alt", File.ReadAllText(Path.Combine(output, "lines.csv")));
+            Assert.False(File.Exists(Path.Combine(output, "Backup", "lines.csv.fenbenix")));
+            Assert.Equal(19, Directory.GetFiles(output, "*.csv").Length);
         }
 
         [Fact]
@@ -164,6 +189,12 @@ namespace DSFinVK.Tests
 
             Assert.Equal(new[] { "A;B", "1;x", "1;x" }, Lines("a.csv"));
             Assert.Equal(0, new FileInfo(Path.Combine(output, "b.csv")).Length);
+
+            // Separator, quote and line break stay inside their column.
+            var text = table.Clone();
+            text.Rows.Add("Brot; hell", "Wein \"rot\"\nweiß");
+            csv.export("c.csv", ref text, output, "0", "0");
+            Assert.Equal("\"Brot; hell\";\"Wein \"\"rot\"\"\nweiß\"" + Environment.NewLine, File.ReadAllText(Path.Combine(output, "c.csv")));
         }
     }
 }
