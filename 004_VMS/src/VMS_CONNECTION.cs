@@ -45,10 +45,17 @@ namespace VMS
 			request.AddHeader("Authorization", String.Format("Bearer {0}",BEARERTOKEN));
 			IRestResponse response = client.Execute(request);
 			Content result = new Content();
-			// An empty body keeps the default Content, giving "False;Möglicher Netzerwerkfehler.".
+			// An empty body, or one that is no JSON such as an error page, keeps the default Content,
+			// giving "False;Möglicher Netzerwerkfehler.".
 			if (response.Content != "")
 			{
-				result = JsonConvert.DeserializeObject<Content>(response.Content);
+				try
+				{
+					result = JsonConvert.DeserializeObject<Content>(response.Content);
+				}
+				catch (JsonException)
+				{
+				}
 			}
 				// bool.ToString() yields "True" or "False", so the result reads like
 				// "True;message".
@@ -70,7 +77,13 @@ namespace VMS
 			Content result = new Content();
 			if (response.Content != "")
 			{
-				result = JsonConvert.DeserializeObject<Content>(response.Content);
+				try
+				{
+					result = JsonConvert.DeserializeObject<Content>(response.Content);
+				}
+				catch (JsonException)
+				{
+				}
 			}
 				return result.valid.ToString() + ";" + result.message;
 		}

@@ -75,6 +75,11 @@ namespace VMS.Tests
             vms.URL = "http://127.0.0.1:" + FreePort() + "/api/pos/";
             Assert.Equal("False;Möglicher Netzerwerkfehler.", vms.Inquire());
             Assert.Equal("False;Möglicher Netzerwerkfehler.", vms.Topup());
+
+            // An error page that is no JSON, here the listener's own for a path it doesn't serve.
+            vms.URL = "http://127.0.0.1:" + port + "/api/kasse/";
+            Assert.Equal("False;Möglicher Netzerwerkfehler.", vms.Inquire());
+            Assert.Equal("False;Möglicher Netzerwerkfehler.", vms.Topup());
         }
     }
 }
