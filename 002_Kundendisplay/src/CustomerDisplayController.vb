@@ -789,14 +789,13 @@ Public Class CustomerDisplayController
     End Sub
 
     ''' <summary>
-    ''' This runs on a thread pool thread.
+    ''' This runs on a thread pool thread, so the sale is reset on the form's thread.
     ''' </summary>
     Private Sub TimerStartDisplay_Elapsed() Handles TimerStartDisplay.Elapsed
-        'Timer wird nach Elapsed gestoppt
-
-        KundenDisplay.PanelGutenTag.Invoke(Sub() KundenDisplay.PanelGutenTag.BringToFront())
-        Neuer_Abverkauf()
+        'Timer wird vor Neuer_Abverkauf gestoppt, sonst bleiben die Zeilen stehen
         TimerStartDisplay.Stop()
+        KundenDisplay.PanelGutenTag.Invoke(Sub() KundenDisplay.PanelGutenTag.BringToFront())
+        KundenDisplay.Invoke(Sub() Neuer_Abverkauf())
     End Sub
 
     Public Sub MitarbeiterName_Setzen(mitarbeiter As String)
@@ -1014,6 +1013,7 @@ Public Class CustomerDisplayController
     ''' next. If that fails too, the current image stays.
     ''' </summary>
     Public Sub Grafik_Setzen(grafik As String)
+        Dim vorher As Image = KundenDisplay.PictureBoxGutenTag.Image
         Try
             KundenDisplay.PictureBoxGutenTag.Image = System.Drawing.Bitmap.FromFile(grafik)
         Catch ex As Exception
@@ -1022,7 +1022,8 @@ Public Class CustomerDisplayController
             Catch
             End Try
         End Try
-
+        ' The replaced image is released at once, with its file.
+        If vorher IsNot Nothing AndAlso vorher IsNot KundenDisplay.PictureBoxGutenTag.Image Then vorher.Dispose()
     End Sub
 
 

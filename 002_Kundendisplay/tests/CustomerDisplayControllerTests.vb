@@ -232,6 +232,9 @@ Public Class CustomerDisplayControllerTests
         Warten(5000, AddressOf WillkommenVorne)
         Assert.True(WillkommenVorne())
         Assert.Equal("0,00", Anzeige.KundenDisplay.LabelKundenGridSummePreis.Text)
+        ' The payment rows are cleared for the next sale.
+        Warten(500)
+        Assert.Empty(Zeilen())
     End Sub
 
     <Fact>
