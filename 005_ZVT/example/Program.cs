@@ -14,7 +14,7 @@ namespace ZvtExample
     {
         static void Main(string[] args)
         {
-            // The receipt file names hold the short date, which must not contain a '/'.
+            // The German culture of the POS that the library was written for.
             Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
             string folder = Path.Combine(Path.GetTempPath(), "zvt-example-" + DateTime.Now.ToString("yyyyMMdd-HHmmss"));
             Directory.CreateDirectory(folder);

@@ -37,19 +37,23 @@ namespace ZVT
 
         private void SetTimer()
         {
-            // Both intervals are TIMEOUT-1 seconds. A TIMEOUT of 0 gives a negative interval, and
-            // setting that throws.
-            TimeoutTimer.Interval = (TIMEOUT - 1) * 1000;    // 60-1 Sekunden, da bereits 1 Sek vergangen ist.
-            // Each call adds the handler again. Calling this more than once on the same instance
-            // would run the handler several times per tick.
+            // Both intervals are TIMEOUT-1 seconds, and at least one second, so a TIMEOUT of 0 or 1
+            // still gives a valid interval.
+            TimeoutTimer.Interval = Math.Max(TIMEOUT - 1, 1) * 1000;    // 60-1 Sekunden, da bereits 1 Sek vergangen ist.
+            // The handler is removed before it is added, so a later call on the same instance
+            // still runs it once per tick.
+            TimeoutTimer.Elapsed -= OnTimedEvent;
             TimeoutTimer.Elapsed += OnTimedEvent;
             TimeoutTimer.AutoReset = true;
             TimeoutTimer.Enabled = true;
 
-            TimeoutBeleg.Interval = (TIMEOUT - 1) * 1000;    // 60-1 Sekunden, da bereits 1 Sek vergangen ist.
+            TimeoutBeleg.Interval = Math.Max(TIMEOUT - 1, 1) * 1000;    // 60-1 Sekunden, da bereits 1 Sek vergangen ist.
+            TimeoutBeleg.Elapsed -= OnTimedEventBeleg;
             TimeoutBeleg.Elapsed += OnTimedEventBeleg;
             TimeoutBeleg.AutoReset = true;
-            TimeoutBeleg.Enabled = true;
+            // The receipt timer runs only in the receipt loop, so the two never spend the shared
+            // allowance at the same time.
+            TimeoutBeleg.Enabled = false;
             COMPLETION = false;
             RUECK.VORGANGSSTATUS = false;
             RUECK.ERROR = "";
@@ -142,6 +146,7 @@ namespace ZVT
             // with the abort message.
             if (RESIVE == null || !RESIVE.SequenceEqual(OK) || ABORT)
             {
+                TimeoutTimer.Stop();
                 TCP.Send(ABORTBYTE);
                 RUECK.VORGANGSSTATUS = false;
                 return RUECK;
@@ -149,29 +154,34 @@ namespace ZVT
 
             do
             {
-                // Reads the three-byte header of the next message. Its third byte is the payload
-                // length used just below.
-                RESIVE = TCP.Receive(3);
-            } while (RESIVE == null && !ABORT);
+                do
+                {
+                    // Reads the three-byte header of the next message. Its third byte is the
+                    // payload length used just below.
+                    RESIVE = TCP.Receive(3);
+                } while (RESIVE == null && !ABORT);
 
-            if (ABORT)
-            {
-                TCP.Send(ABORTBYTE);
-                RUECK.VORGANGSSTATUS = false;
-                return RUECK;
-            }
+                if (ABORT)
+                {
+                    TCP.Send(ABORTBYTE);
+                    RUECK.VORGANGSSTATUS = false;
+                    return RUECK;
+                }
 
-            do
-            {
-                RESIVE3 = TCP.Receive(RESIVE[2]);
-            } while (RESIVE3 == null && !ABORT);
+                do
+                {
+                    RESIVE3 = TCP.Receive(RESIVE[2]);
+                } while (RESIVE3 == null && !ABORT);
 
-            if (ABORT)
-            {
-                TCP.Send(ABORTBYTE);
-                RUECK.VORGANGSSTATUS = false;
-                return RUECK;
-            }
+                if (ABORT)
+                {
+                    TCP.Send(ABORTBYTE);
+                    RUECK.VORGANGSSTATUS = false;
+                    return RUECK;
+                }
+                // An intermediate status (04 FF), sent while the customer is busy at the
+                // terminal, is acknowledged, and the next message is read in its place.
+            } while (RESIVE[0] == 0x04 && RESIVE[1] == 0xFF && TCP.Send(OK));
 
             // The intermediate requests are no longer needed once a full message is in. From here
             // each receipt message has its own timeout.
@@ -228,30 +238,32 @@ namespace ZVT
                                 break;
                             }
                             int LEN = RESIVE3[i + 1];
-                            // Walks the nested block byte by byte, and the nested cases also move
-                            // i forward. Both bounds stop the walk at LEN+1 steps or at the end of
-                            // the buffer.
-                            for (int ii = 0; ii < LEN + 1 && i + ii < RESIVE3.Length; ii++)
+                            // Walks the LEN bytes of the nested block with its own index ii, which
+                            // the nested cases move forward; both bounds stop the walk at the end
+                            // of the block or of the buffer. Then i moves onto the block's last
+                            // byte, so the whole container is skipped.
+                            for (int ii = 2; ii < LEN + 2 && i + ii < RESIVE3.Length; ii++)
                             {
                                 switch (RESIVE3[i + ii])
                                 {
                                     case 0x01:
-                                        i = i + 1;
+                                        ii = ii + 1;
                                         break;
                                     case 0x0B:
                                     case 0x0C:
-                                        i = i + 3;
+                                        ii = ii + 3;
                                         break;
                                     case 0x22:
-                                        if (!TryReadLength(RESIVE3, i + 1, 2, out LL))
+                                        if (!TryReadLength(RESIVE3, i + ii + 1, 2, out LL))
                                         {
-                                            i = RESIVE3.Length;
+                                            ii = LEN + 2;
                                             break;
                                         }
-                                        i = i + (LL + 2);
+                                        ii = ii + (LL + 2);
                                         break;
                                 }
                             }
+                            i = i + LEN + 1;
 
                             break;
                         case 0x0B:
@@ -316,12 +328,11 @@ namespace ZVT
                                 i = RESIVE3.Length;
                                 break;
                             }
-                            // A zero result code sends the acknowledgement at once and marks the
-                            // transaction as successful. Any other value is looked up as error
-                            // text.
+                            // A zero result code marks the transaction as successful; the block is
+                            // acknowledged once, after the scan. Any other value is looked up as
+                            // error text.
                             if (RESIVE3[i + 1] == 0)
                             {
-                                TCP.Send(OK);
                                 RUECK.VORGANGSSTATUS = true;
                             }
                             else
@@ -388,12 +399,12 @@ namespace ZVT
                                 break;
                             }
 
-                            // Copies up to LL+1 bytes that follow the two length bytes and clamps
-                            // the count to the bytes left, so a short frame gives a shorter name
-                            // and does not throw.
-                            RESIVE2 = new byte[Math.Min(LL + 1, RESIVE3.Length - (i + 2))];
+                            // Copies up to LL bytes that follow the two length bytes and clamps the
+                            // count to the bytes left, so a short frame gives a shorter name and
+                            // does not throw.
+                            RESIVE2 = new byte[Math.Min(LL, RESIVE3.Length - (i + 3))];
                             for (int ii = 0; ii < RESIVE2.Length; ii++)
-                                RESIVE2[ii] = RESIVE3[i + ii + 2];
+                                RESIVE2[ii] = RESIVE3[i + ii + 3];
 
                             RUECK.CARDNAME = CONVERT.toText(RESIVE2);
                             // Skips the two length bytes and the name itself. The loop's i++ then

@@ -507,7 +507,7 @@ namespace ZVT
             new ZVTCharactersetASCII
             {
                 ID = 125,
-                C = ""
+                C = "ü"
             },
             new ZVTCharactersetASCII
             {
@@ -537,8 +537,8 @@ namespace ZVT
         };
         /// <summary>
         /// Builds receipt text one byte at a time by scanning the whole table per byte, so cost is
-        /// input length times table size. Bytes with no entry, and the entry whose text is empty,
-        /// add nothing; a line of 0x41 0x5B becomes "AÄ".
+        /// input length times table size. Bytes with no entry add nothing; a line of 0x41 0x5B
+        /// becomes "AÄ".
         /// </summary>
         public string toText(byte[] pInput) //Byte to string
         {

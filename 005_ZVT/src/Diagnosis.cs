@@ -34,6 +34,7 @@ namespace ZVT
             TIMEOUT = pTimeout;
             MAXSTATUSINFO = pMaxStatusInformation;
             ABORT = false;
+            COMPLETION = false;
 
             // Clears the previous result before sending so a failed run does not report old
             // receipt lines or errors.
@@ -42,8 +43,8 @@ namespace ZVT
 
             rueck.SENDESTATUS = TCP.Send(diagnosis);
 
-            // Handlers are added on every call, so calling DoDiagnosis again on the same instance
-            // attaches them once more and each tick runs them repeatedly.
+            // SetTimer removes its handlers before adding them, so a later call on the same
+            // instance still runs each once per tick.
             SetTimer();
             TimeoutTimer.Start();
             byte[] data;
@@ -58,6 +59,7 @@ namespace ZVT
             // message to the terminal.
             if (ABORT == true || data.SequenceEqual(OK) == false)
             {
+                TimeoutTimer.Stop();
                 TCP.Send(ABORTBYTE);
                 rueck.VORGANGSSTATUS = false;
                 return rueck;
@@ -145,16 +147,19 @@ namespace ZVT
         {
             // TIMEOUT is in seconds; a value of 5 gives a 5000 ms interval.
             TimeoutTimer.Interval = TIMEOUT * 1000;
+            TimeoutTimer.Elapsed -= OnTimedEvent;
             TimeoutTimer.Elapsed += OnTimedEvent;
             TimeoutTimer.AutoReset = true;
             TimeoutTimer.Enabled = true;
 
-            // The receipt wait fires one second earlier than the first wait. A TIMEOUT of 1 gives
-            // an interval of 0, and 0 gives a negative one, both of which the Timer rejects.
-            TimeoutBeleg.Interval = (TIMEOUT-1) * 1000;
+            // The receipt wait fires one second earlier than the first wait, but at least every
+            // second, so a TIMEOUT of 1 still gives a valid interval. It runs only in the receipt
+            // loop, so the two timers never spend the shared ticks at the same time.
+            TimeoutBeleg.Interval = Math.Max(TIMEOUT - 1, 1) * 1000;
+            TimeoutBeleg.Elapsed -= OnTimedEventBeleg;
             TimeoutBeleg.Elapsed += OnTimedEventBeleg;
             TimeoutBeleg.AutoReset = true;
-            TimeoutBeleg.Enabled = true;
+            TimeoutBeleg.Enabled = false;
         }
         /// <summary>
         /// While ticks remain, each tick sends the intermediate status message and spends one tick;

@@ -26,8 +26,8 @@ namespace ZVT
         TCPConnection TCP;
         Converter CONVERT;
         /// <summary>
-        /// Seconds per timer tick; SetTimer turns it into milliseconds, so 0 or 1 leaves
-        /// TimeoutBeleg with a non-positive interval.
+        /// Seconds per timer tick; SetTimer turns it into milliseconds, with at least one second
+        /// for TimeoutBeleg.
         /// </summary>
         byte TIMEOUT;
         /// <summary>
@@ -36,8 +36,7 @@ namespace ZVT
         /// </summary>
         byte MAXSTATUSINFO;
         /// <summary>
-        /// Never reset at the start of a run, so once a run ends with true, a later call on the
-        /// same instance skips the receipt loop.
+        /// Reset at the start of every run and set when the receipt loop ends.
         /// </summary>
         bool COMPLETION;
         /// <summary>
@@ -69,9 +68,10 @@ namespace ZVT
             TIMEOUT = pTimeout;
             MAXSTATUSINFO = pMaxStatusInfo;
             ABORT = false;
+            COMPLETION = false;
 
-            // SetTimer adds a new Elapsed handler on every call, so calling DoEndOfDay twice on
-            // one instance runs each callback twice per tick.
+            // SetTimer removes its Elapsed handlers before adding them, so calling DoEndOfDay twice
+            // on one instance still runs each callback once per tick.
             SetTimer();
 
             //command
@@ -93,33 +93,39 @@ namespace ZVT
             // an abort message.
             if (last == null || !OK.SequenceEqual(last) || ABORT == true)
             {
+                TimeoutTimer.Stop();
                 TCP.Send(ABORTBYTE);
                 rueck.VORGANGSSTATUS = false;
                 return rueck;
             }
-            // The second three-byte header holds the command class in bytes 0 and 1 and the length
-            // of the data that follows in byte 2.
-            do
-            {
-                last = TCP.Receive(3);
-            } while (last == null && !ABORT);
-            if (ABORT == true)
-            {
-                rueck.VORGANGSSTATUS = false;
-                return rueck;
-            }
-            // Reads exactly last[2] bytes of data; a header ending in 0x0A leads to a 10-byte
-            // read.
             byte[] response;
             do
             {
-                response = TCP.Receive(last[2]);
-            } while (response == null && !ABORT);
-            if (ABORT == true)
-            {
-                rueck.VORGANGSSTATUS = false;
-                return rueck;
-            }
+                // The second three-byte header holds the command class in bytes 0 and 1 and the
+                // length of the data that follows in byte 2.
+                do
+                {
+                    last = TCP.Receive(3);
+                } while (last == null && !ABORT);
+                if (ABORT == true)
+                {
+                    rueck.VORGANGSSTATUS = false;
+                    return rueck;
+                }
+                // Reads exactly last[2] bytes of data; a header ending in 0x0A leads to a 10-byte
+                // read.
+                do
+                {
+                    response = TCP.Receive(last[2]);
+                } while (response == null && !ABORT);
+                if (ABORT == true)
+                {
+                    rueck.VORGANGSSTATUS = false;
+                    return rueck;
+                }
+                // An intermediate status (04 FF) is acknowledged, and the next message is read in
+                // its place.
+            } while (last[0] == 0x04 && last[1] == 0xFF && TCP.Send(OK));
             // The first timer stops only after the whole status block has arrived, so intermediate
             // messages go out during the entire wait.
             TimeoutTimer.Stop();
@@ -157,41 +163,41 @@ namespace ZVT
                         case 0x05:
                             i++;
                             break;
-                        // Only the nested tag is tested against response[i + j], while i itself
-                        // advances inside the loop, so the positions read move ahead by both
-                        // counters.
+                        // The nested tags are walked with their own index j, from the first one
+                        // after the length byte; then i moves onto the container's last byte, so
+                        // the whole container is skipped.
                         case 0x06: //Zusatzdaten
                             int tlv = response[i + 1];
-                            for (int j = 0; j < tlv + 1; j++)
+                            for (int j = 2; j < tlv + 2; j++)
                             {
                                 switch (response[i + j])
                                 {
                                     case 0x01:
-                                        i++;
+                                        j++;
                                         break;
                                     case 0x0B:
-                                        i = i + 3;
+                                        j = j + 3;
                                         break;
                                     case 0x0C:
-                                        i = i + 3;
+                                        j = j + 3;
                                         break;
                                     case 0x22:
                                         // Length bytes have the form 0xF0 plus digit; subtracting
                                         // 240 gives the digit, and the digits are joined as
                                         // decimal text. Bytes F1 F2 give 1 and 2, so the length is
                                         // 12.
-                                        hilfszahl = (int.Parse(response[i + 1].ToString()) - 240).ToString();
-                                        hilfszahl1 = (int.Parse(response[i + 2].ToString()) - 240).ToString();
+                                        hilfszahl = (int.Parse(response[i + j + 1].ToString()) - 240).ToString();
+                                        hilfszahl1 = (int.Parse(response[i + j + 2].ToString()) - 240).ToString();
                                         // int.Parse turns the joined digits into a number, so
                                         // bytes F0 F5 give a length of 5.
                                         number = int.Parse(hilfszahl + hilfszahl1);
-                                        i = i + (number + 2);
+                                        j = j + (number + 2);
                                         break;
                                     case 0x1F:
 
                                         // Every listed sub-tag leads to the same empty branch, so
-                                        // this switch does not change i.
-                                        switch (response[i + 2])
+                                        // this switch does not change j.
+                                        switch (response[i + j + 2])
                                         {
                                             case 0x08:
                                                 break;
@@ -216,6 +222,7 @@ namespace ZVT
                                         break;
                                 }
                             }
+                            i = i + tlv + 1;
                             break;
                         case 0x0B:
                             i = i + 3;
@@ -396,18 +403,18 @@ namespace ZVT
                                 i++;
                             }
                             break;
-                        // Reads number + 1 bytes that start right after the two length bytes, one
-                        // more than the given length, and turns them into the card name.
+                        // Reads the number bytes that follow the two length bytes and turns them
+                        // into the card name.
                         case 0x8B:
                             number = int.Parse(response[i + 1].ToString()) - 240;
                             hilfszahl = number.ToString();
                             number = int.Parse(response[i + 2].ToString()) - 240;
                             hilfszahl1 = number.ToString();
                             number = int.Parse(hilfszahl + hilfszahl1);
-                            byte[] name = new byte[number + 1];
-                            for (int k = 0; k <= number; k++)
+                            byte[] name = new byte[number];
+                            for (int k = 0; k < number; k++)
                             {
-                                name[k] = response[i + k + 2];
+                                name[k] = response[i + k + 3];
                             }
                             rueck.CARDNAME = CONVERT.toText(name);
                             i = i + (number + 2);
@@ -729,16 +736,18 @@ namespace ZVT
         private void SetTimer()
         {
             TimeoutTimer.Interval = (TIMEOUT * 1000);
+            TimeoutTimer.Elapsed -= new ElapsedEventHandler(OnTimedEvent);
             TimeoutTimer.Elapsed += new ElapsedEventHandler(OnTimedEvent);
             TimeoutTimer.AutoReset = true;
             TimeoutTimer.Enabled = true;
 
-            // Both timers are enabled here, so the receipt timer already runs during the first
-            // wait and uses up MAXSTATUSINFO there as well.
-            TimeoutBeleg.Interval = ((TIMEOUT - 1) * 1000);
+            // The receipt timer runs only in the receipt loop, so it doesn't use up MAXSTATUSINFO
+            // during the first wait as well.
+            TimeoutBeleg.Interval = (Math.Max(TIMEOUT - 1, 1) * 1000);
+            TimeoutBeleg.Elapsed -= new ElapsedEventHandler(OnTimedEventBeleg);
             TimeoutBeleg.Elapsed += new ElapsedEventHandler(OnTimedEventBeleg);
             TimeoutBeleg.AutoReset = true;
-            TimeoutBeleg.Enabled = true;
+            TimeoutBeleg.Enabled = false;
         }
         private void OnTimedEvent(Object sender, ElapsedEventArgs e)
         {

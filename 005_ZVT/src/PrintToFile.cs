@@ -141,6 +141,7 @@ namespace ZVT
             SelfTest.Clear();
             Nachdruck.Clear();
             EndOfDay.Clear();
+            Duplikat.Clear();
             #endregion
             // A missing marker leaves its index at 0, so the comparison decides which block comes
             // first. If both indices are equal, for example both 0, neither list is filled.
@@ -192,10 +193,11 @@ namespace ZVT
                 Duplikat = rueck.Beleg.Skip(BelegEnde1).ToList();
             }
 
-            // The short date and time strings depend on the current culture. Only dots and colons
-            // are removed, so a culture using other separators keeps them in the file name.
-            // DateTime.Now is read twice, so the date and the time can straddle midnight.
-            var FileNameDate = DateTime.Now.ToShortDateString().Replace(".", "");
+            // The short date and time strings depend on the current culture. Dots, slashes and
+            // colons are removed, so a date with slashes names no subfolder; a culture using other
+            // separators keeps them in the file name. DateTime.Now is read twice, so the date and
+            // the time can straddle midnight.
+            var FileNameDate = DateTime.Now.ToShortDateString().Replace(".", "").Replace("/", "");
             var FileNameTime = DateTime.Now.ToShortTimeString().Replace(":", "");
 
             // Code page 1252 has to be registered through CodePagesEncodingProvider before
@@ -247,10 +249,9 @@ namespace ZVT
                     }
                     catch (Exception ex)
                     {
-                        // Keeps the TA-Nr digits, e.g. "000123". When BELEGNUMMER_HAENDLER is null
-                        // this throws, and the outer catch sets Belege[0] to false even though the
-                        // file was already written.
-                        rueck.BELEGNUMMER_HAENDLER = rueck.BELEGNUMMER_HAENDLER.Replace("TA-Nr", "").Replace(" ", "");
+                        // Keeps the TA-Nr digits, e.g. "000123". Without a TA-Nr line the number
+                        // stays null, and the written file still counts in Belege[0].
+                        rueck.BELEGNUMMER_HAENDLER = rueck.BELEGNUMMER_HAENDLER?.Replace("TA-Nr", "").Replace(" ", "");
                     }
                     // Belege slots: 0 Haendler, 1 Kunde, 2 Diagnosis, 3 SelfTest, 4 Nachdruck, 5
                     // EndOfDay, 6 Duplikat.
@@ -295,7 +296,7 @@ namespace ZVT
                     {
                         // This fallback removes "TA-Nr " with its trailing space. Any remaining
                         // spaces are then removed as well.
-                        rueck.BELEGNUMMER_KUNDE = rueck.BELEGNUMMER_KUNDE.Replace("TA-Nr ", "").Replace(" ", "");
+                        rueck.BELEGNUMMER_KUNDE = rueck.BELEGNUMMER_KUNDE?.Replace("TA-Nr ", "").Replace(" ", "");
                     }
                     rueck.Belege[1] = true;
                 }
@@ -336,7 +337,7 @@ namespace ZVT
                     }
                     catch (Exception ex)
                     {
-                        rueck.BELEGNUMMER_DIAGNOSE = rueck.BELEGNUMMER_DIAGNOSE.Replace("TA-Nr", "").Replace(" ", "");
+                        rueck.BELEGNUMMER_DIAGNOSE = rueck.BELEGNUMMER_DIAGNOSE?.Replace("TA-Nr", "").Replace(" ", "");
                     }
                     rueck.Belege[2] = true;
                 }
@@ -417,7 +418,7 @@ namespace ZVT
                     }
                     catch (Exception ex)
                     {
-                        rueck.BELEGNUMMER_NACHDRUCK = rueck.BELEGNUMMER_NACHDRUCK.Replace("TA-Nr ", "").Replace(" ", "");
+                        rueck.BELEGNUMMER_NACHDRUCK = rueck.BELEGNUMMER_NACHDRUCK?.Replace("TA-Nr ", "").Replace(" ", "");
                     }
                     rueck.Belege[4] = true;
                 }
@@ -458,7 +459,7 @@ namespace ZVT
                     }
                     catch (Exception ex)
                     {
-                        rueck.BELEGNUMMER_ENDOFDAY = rueck.BELEGNUMMER_ENDOFDAY.Replace("TA-Nr ", "").Replace(" ", "");
+                        rueck.BELEGNUMMER_ENDOFDAY = rueck.BELEGNUMMER_ENDOFDAY?.Replace("TA-Nr ", "").Replace(" ", "");
                     }
                     rueck.Belege[5] = true;
                 }
@@ -501,7 +502,7 @@ namespace ZVT
                     }
                     catch (Exception ex)
                     {
-                        rueck.BELEGNUMMER_DUPLIKAT = rueck.BELEGNUMMER_DUPLIKAT.Replace("TA-Nr ", "").Replace(" ", "");
+                        rueck.BELEGNUMMER_DUPLIKAT = rueck.BELEGNUMMER_DUPLIKAT?.Replace("TA-Nr ", "").Replace(" ", "");
                     }
                     rueck.Belege[6] = true;
                 }

@@ -55,8 +55,7 @@ namespace ZVT
             byte[] Telegram = { 0x06, 0x31, 0x0D, pPasswd[0], pPasswd[1], pPasswd[2], 0x04, pAmount[0], pAmount[1], pAmount[2], pAmount[3], pAmount[4], pAmount[5], 0x49, pCurrencyCode[0], pCurrencyCode[1] };
 
             this.rueck.SENDESTATUS = TCP.Send(Telegram);
-            // Both timers are enabled here, so TimeoutBeleg also ticks and lowers MAXSTATUSINFO
-            // during this first phase.
+            // Only TimeoutTimer runs in this first phase; TimeoutBeleg starts in the receipt loop.
             SetTimer();
             TimeoutTimer.Start();
             byte[] ResultHeader;
@@ -68,29 +67,35 @@ namespace ZVT
             // with ABORTBYTE and reported as failed.
             if (ResultHeader == null || !ResultHeader.SequenceEqual(OK) || ABORT)
             {
+                TimeoutTimer.Stop();
                 TCP.Send(ABORTBYTE);
                 this.rueck.VORGANGSSTATUS = false;
                 return this.rueck;
             }
 
-            // The second header carries the length of the following data in its third byte, and
-            // the next receive uses that length.
-            while ((ResultHeader = TCP.Receive(3)) == null && !ABORT) { }
-
-            if (ABORT)
-            {
-                this.rueck.VORGANGSSTATUS = false;
-                return this.rueck;
-            }
-
             byte[] ResultData;
-            while ((ResultData = TCP.Receive(ResultHeader[2])) == null && !ABORT) { }
-
-            if (ABORT)
+            do
             {
-                this.rueck.VORGANGSSTATUS = false;
-                return this.rueck;
-            }
+                // The second header carries the length of the following data in its third byte,
+                // and the next receive uses that length.
+                while ((ResultHeader = TCP.Receive(3)) == null && !ABORT) { }
+
+                if (ABORT)
+                {
+                    this.rueck.VORGANGSSTATUS = false;
+                    return this.rueck;
+                }
+
+                while ((ResultData = TCP.Receive(ResultHeader[2])) == null && !ABORT) { }
+
+                if (ABORT)
+                {
+                    this.rueck.VORGANGSSTATUS = false;
+                    return this.rueck;
+                }
+                // An intermediate status (04 FF), sent while the customer is busy at the terminal,
+                // is acknowledged, and the next message is read in its place.
+            } while (ResultHeader[0] == 0x04 && ResultHeader[1] == 0xFF && TCP.Send(OK));
 
             // The first timer stops only after the data block has arrived, so the status-query
             // budget covers the header and the data together.
@@ -136,20 +141,21 @@ namespace ZVT
                             i++;
                             break;
                         case 0x06:
-                            // This walks the entries inside a 0x06 container. It reads at i + ix
-                            // while also advancing i, so each skip here shifts later reads.
-                            for (int ii = ResultData[i + 1], ix = 0; ix < ii + 1; ix++)
+                            // This walks the entries inside a 0x06 container with its own index ix,
+                            // from the first entry after the length byte. i then moves onto the
+                            // container's last byte, so the whole container is skipped.
+                            for (int ii = ResultData[i + 1], ix = 2; ix < ii + 2; ix++)
                             {
                                 switch (ResultData[i + ix])
                                 {
                                     case 0x01:
-                                        i++;
+                                        ix++;
                                         break;
                                     case 0x0B:
-                                        i = i + 3;
+                                        ix = ix + 3;
                                         break;
                                     case 0x0C:
-                                        i = i + 3;
+                                        ix = ix + 3;
                                         break;
                                     case 0x13:
                                         break;
@@ -158,7 +164,7 @@ namespace ZVT
                                     case 0x15:
                                         break;
                                     case 0x1F:
-                                        switch (ResultData[i + 2])
+                                        switch (ResultData[i + ix + 2])
                                         {
                                             case 0x08:
                                                 break;
@@ -189,11 +195,11 @@ namespace ZVT
                                     case 0x22:
                                         // Each length byte has the form 0xF<digit>, and the digits
                                         // are joined in decimal. For example, 0xF1 0xF5 gives "1"
-                                        // + "5" = 15 content bytes, and i then skips 15 + 2 bytes.
-                                        lenInhalt1 = (int.Parse(ResultData[i + 1].ToString()) - 0xF0).ToString();
-                                        lenInhalt2 = (int.Parse(ResultData[i + 2].ToString()) - 0xF0).ToString();
+                                        // + "5" = 15 content bytes, and ix then skips 15 + 2 bytes.
+                                        lenInhalt1 = (int.Parse(ResultData[i + ix + 1].ToString()) - 0xF0).ToString();
+                                        lenInhalt2 = (int.Parse(ResultData[i + ix + 2].ToString()) - 0xF0).ToString();
                                         lenInhalt = int.Parse(lenInhalt1 + lenInhalt2);
-                                        i += lenInhalt + 2;
+                                        ix += lenInhalt + 2;
                                         break;
                                     case 0x2F:
                                         break;
@@ -225,6 +231,7 @@ namespace ZVT
                                         break;
                                 }
                             }
+                            i += ResultData[i + 1] + 1;
                             break;
                         case 0x0B:
                             i = i + 3;
@@ -269,11 +276,11 @@ namespace ZVT
                             i += lenInhalt + 3;
                             break;
                         case 0x27:
-                            // A result code of 0x00 marks the refund as successful and is
-                            // acknowledged at once. Any other code is looked up in the error list.
+                            // A result code of 0x00 marks the refund as successful; the block is
+                            // acknowledged once, after the scan. Any other code is looked up in the
+                            // error list.
                             if (ResultData[i + 1] == 0x00)
                             {
-                                TCP.Send(OK);
                                 rueck.VORGANGSSTATUS = true;
                                 i++;
                             }
@@ -389,13 +396,13 @@ namespace ZVT
                             lenInhalt2 = (int.Parse(ResultData[i + 2].ToString()) - 0xF0).ToString();
                             lenInhalt = int.Parse(lenInhalt1 + lenInhalt2);
 
-                            // This copies lenInhalt + 1 bytes starting just after the two length
-                            // bytes. For example, 0xF0 0xF5 copies 6 bytes.
-                            byte[] cCardName = new byte[lenInhalt + 1];
+                            // This copies lenInhalt bytes starting just after the two length bytes.
+                            // For example, 0xF0 0xF5 copies 5 bytes.
+                            byte[] cCardName = new byte[lenInhalt];
 
-                            for (int ii = 0; ii <= lenInhalt; ii++)
+                            for (int ii = 0; ii < lenInhalt; ii++)
                             {
-                                cCardName[ii] = ResultData[i + ii + 2];
+                                cCardName[ii] = ResultData[i + ii + 3];
                             }
                             this.rueck.CARDNAME = pConvert.toText(cCardName);
                             i += lenInhalt + 2;
@@ -689,18 +696,21 @@ namespace ZVT
             // requests at 10-second intervals, and ABORT is set on the fourth tick, roughly 40
             // seconds in.
             TimeoutTimer.Interval = TIMEOUT * 1000;
-            // The handler is added again on every call, so each DoRefund on the same instance adds
-            // another subscription to the same timer.
+            // The handler is removed before it is added, so each DoRefund on the same instance
+            // keeps one subscription to the timer.
+            TimeoutTimer.Elapsed -= OnTimedEvent;
             TimeoutTimer.Elapsed += OnTimedEvent;
             TimeoutTimer.AutoReset = true;
             TimeoutTimer.Enabled = true;
 
-            // This timer runs one second shorter. With TIMEOUT 10 it fires every 9000 ms. A
-            // TIMEOUT of 0 gives -1000, which Timer.Interval rejects with an exception.
-            TimeoutBeleg.Interval = (TIMEOUT - 1) * 1000;
+            // This timer runs one second shorter, but at least every second. With TIMEOUT 10 it
+            // fires every 9000 ms, with TIMEOUT 1 every 1000 ms. It is started only in the receipt
+            // loop.
+            TimeoutBeleg.Interval = Math.Max(TIMEOUT - 1, 1) * 1000;
+            TimeoutBeleg.Elapsed -= OnTimedEventBeleg;
             TimeoutBeleg.Elapsed += OnTimedEventBeleg;
             TimeoutBeleg.AutoReset = true;
-            TimeoutBeleg.Enabled = true;
+            TimeoutBeleg.Enabled = false;
         }
 
         /// <summary>
@@ -722,8 +732,8 @@ namespace ZVT
         }
 
         /// <summary>
-        /// This counts down the same MAXSTATUSINFO as OnTimedEvent, so while both timers run each
-        /// one uses up the other's budget.
+        /// This counts down the same MAXSTATUSINFO as OnTimedEvent, but only in the receipt loop,
+        /// after OnTimedEvent's timer has stopped.
         /// </summary>
         private void OnTimedEventBeleg(Object sender, ElapsedEventArgs e)
         {

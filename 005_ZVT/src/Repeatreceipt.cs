@@ -33,6 +33,7 @@ namespace ZVT
             MAXSTATUSINFO = pMaxStatusInfo;
             TIMEOUT = pTimeout;
             COMPLETION = false;
+            ABORT = false;
             rueck = pRueck;
             //Erstellt den Befehl für Repeat Receipt
             byte[] REPEATRECEIPT07 = new byte[] { 0x06, 0x20, 0x05, pTerminalPassword[0], pTerminalPassword[1], pTerminalPassword[2], 0x03, 0x01 };
@@ -56,31 +57,36 @@ namespace ZVT
             if (STATUSBYTE != null && STATUSBYTE.SequenceEqual(OK) && ABORT != true)
             {
                 byte[] STATUSINFO;
-                //Empfängt den zweiten Antwortstring ob status Information (Beleg) oder error (No transaction)
-                do
-                {
-                    STATUSINFO = TCP.Receive(3);
-                } while (STATUSINFO == null && ABORT == false);
-                if (ABORT == true)
-                {
-                    TCP.Send(ABORTBYTE);
-                    rueck.VORGANGSSTATUS = false;
-                    return rueck;
-                }
                 byte[] INFOBYTES;
-
                 do
                 {
-                    // The third header byte is the length of the data that follows, so at most 255
-                    // bytes are read. The header is assumed to have at least 3 bytes.
-                    INFOBYTES = TCP.Receive(STATUSINFO[2]);
-                } while (INFOBYTES == null && ABORT == false);
-                if (ABORT == true)
-                {
-                    TCP.Send(ABORTBYTE);
-                    rueck.VORGANGSSTATUS = false;
-                    return rueck;
-                }
+                    //Empfängt den zweiten Antwortstring ob status Information (Beleg) oder error (No transaction)
+                    do
+                    {
+                        STATUSINFO = TCP.Receive(3);
+                    } while (STATUSINFO == null && ABORT == false);
+                    if (ABORT == true)
+                    {
+                        TCP.Send(ABORTBYTE);
+                        rueck.VORGANGSSTATUS = false;
+                        return rueck;
+                    }
+
+                    do
+                    {
+                        // The third header byte is the length of the data that follows, so at
+                        // most 255 bytes are read. The header is assumed to have at least 3 bytes.
+                        INFOBYTES = TCP.Receive(STATUSINFO[2]);
+                    } while (INFOBYTES == null && ABORT == false);
+                    if (ABORT == true)
+                    {
+                        TCP.Send(ABORTBYTE);
+                        rueck.VORGANGSSTATUS = false;
+                        return rueck;
+                    }
+                    // An intermediate status (04 FF), sent while the customer is busy at the
+                    // terminal, is acknowledged, and the next message is read in its place.
+                } while (STATUSINFO[0] == 0x04 && STATUSINFO[1] == 0xFF && TCP.Send(OK));
                 //Timer stoppen
                 TimeoutTimer.Stop();
 
@@ -111,22 +117,22 @@ namespace ZVT
                                 i += 1;
                                 break;
                             case 0x06:
-                                // Treats the byte after 0x06 as a count of entries. The inner loop
-                                // looks at most rep+1 bytes from i, using i itself as it moves
-                                // forward.
+                                // Treats the byte after 0x06 as the length of the block. The inner
+                                // loop walks the rep bytes after it with its own index j; then i
+                                // moves onto the block's last byte, so the whole block is skipped.
                                 int rep = i + 1 < INFOBYTES.Length ? INFOBYTES[i + 1] : 0;
-                                for (int j = 0; j < rep + 1 && i + j < INFOBYTES.Length; j++)
+                                for (int j = 2; j < rep + 2 && i + j < INFOBYTES.Length; j++)
                                 {
                                     switch (INFOBYTES[i + j])
                                     {
                                         case 0x01:
-                                            i += 1;
+                                            j += 1;
                                             break;
                                         case 0x0B:
-                                            i += 3;
+                                            j += 3;
                                             break;
                                         case 0x0C:
-                                            i += 3;
+                                            j += 3;
                                             break;
                                         case 0x13:
                                             break;
@@ -135,7 +141,7 @@ namespace ZVT
                                         case 0x15:
                                             break;
                                         case 0x1F:
-                                            switch (i + 2 < INFOBYTES.Length ? INFOBYTES[i + 2] : 0)
+                                            switch (i + j + 2 < INFOBYTES.Length ? INFOBYTES[i + j + 2] : 0)
                                             {
                                                 case 0x08:
                                                     break;
@@ -190,18 +196,19 @@ namespace ZVT
                                         case 0x22:
                                             // A 0x22 entry with two length digits. The value is
                                             // skipped; only its size is used.
-                                            Feldlaenge = ReadFieldLength(INFOBYTES, i + 1, 2);
+                                            Feldlaenge = ReadFieldLength(INFOBYTES, i + j + 1, 2);
                                             if (Feldlaenge < 0)
                                             {
-                                                i = INFOBYTES.Length;
+                                                j = rep + 2;
                                                 break;
                                             }
                                             // Skips the length digits (2) plus the value. For
                                             // example, F0 F5 skips 5 + 2 = 7 bytes after the tag.
-                                            i += Feldlaenge + 2;
+                                            j += Feldlaenge + 2;
                                             break;
                                     }
                                 }
+                                i += rep + 1;
                                 break;
                             case 0x0B:
                                 i += 3;
@@ -258,11 +265,10 @@ namespace ZVT
                                     i = INFOBYTES.Length;
                                     break;
                                 }
-                                // 0x00 is the success code. The terminal gets OK, and the
-                                // operation is marked successful.
+                                // 0x00 is the success code, and the operation is marked successful.
+                                // The terminal gets OK once, after the scan.
                                 if (INFOBYTES[i + 1] == 0x00)
                                 {
-                                    TCP.Send(OK);
                                     rueck.VORGANGSSTATUS = true;
                                     i += 1;
                                 }
@@ -394,19 +400,19 @@ namespace ZVT
                                 break;
                             case 0x8B:
                                 Feldlaenge = ReadFieldLength(INFOBYTES, i + 1, 2);
-                                // The check uses >=, so the copy below, which takes Feldlaenge+1
-                                // bytes starting at i+2, stays inside the array.
+                                // The check uses >=, so the copy below, which takes Feldlaenge
+                                // bytes starting at i+3, stays inside the array.
                                 if (Feldlaenge < 0 || i + Feldlaenge + 2 >= INFOBYTES.Length)
                                 {
                                     i = INFOBYTES.Length;
                                     break;
                                 }
-                                // Copies Feldlaenge + 1 bytes, one more than the stated length.
-                                // For example, length 4 copies 5 bytes from i+2 to i+6.
-                                byte[] CardnameByte = new byte[Feldlaenge +1];
-                                for (int j = 0; j <= Feldlaenge; j++)
+                                // Copies the Feldlaenge bytes after the two length digits. For
+                                // example, length 4 copies 4 bytes from i+3 to i+6.
+                                byte[] CardnameByte = new byte[Feldlaenge];
+                                for (int j = 0; j < Feldlaenge; j++)
                                 {
-                                    CardnameByte[j] = INFOBYTES[i + j + 2];
+                                    CardnameByte[j] = INFOBYTES[i + j + 3];
                                 }
                                 rueck.CARDNAME = pConvert.toText(CardnameByte);
                                 i += Feldlaenge + 2;
@@ -742,6 +748,7 @@ namespace ZVT
             }
             else
             {
+                TimeoutTimer.Stop();
                 TCP.Send(ABORTBYTE);
                 rueck.VORGANGSSTATUS = false;
                 return rueck;
@@ -780,20 +787,23 @@ namespace ZVT
         }
         private void SetTimer()
         {
-            // The interval is one second shorter than TIMEOUT. For example, TIMEOUT 10 gives 9000
-            // ms. A TIMEOUT of 0 gives a negative interval, and a TIMEOUT of 1 gives zero. Both
-            // make the Timer setter throw.
-            TimeoutTimer.Interval = (TIMEOUT - 1) * 1000;
-            // The handlers are added with +=. Calling this method again on the same instance adds
-            // another subscription, so each tick would run the handler more than once.
+            // The interval is one second shorter than TIMEOUT, but at least one second. For
+            // example, TIMEOUT 10 gives 9000 ms, and TIMEOUT 0 or 1 gives 1000 ms.
+            TimeoutTimer.Interval = Math.Max(TIMEOUT - 1, 1) * 1000;
+            // The handlers are removed before they are added with +=, so calling this method
+            // again on the same instance still runs each handler once per tick.
+            TimeoutTimer.Elapsed -= OnTimedEvent;
             TimeoutTimer.Elapsed += OnTimedEvent;
             TimeoutTimer.AutoReset = true;
             TimeoutTimer.Enabled = true;
 
-            TimeoutBeleg.Interval = (TIMEOUT - 1) * 1000;
+            // The receipt timer starts only in the line loop, after TimeoutTimer has stopped, so
+            // the two never count down MAXSTATUSINFO together.
+            TimeoutBeleg.Interval = Math.Max(TIMEOUT - 1, 1) * 1000;
+            TimeoutBeleg.Elapsed -= OnTimedEventBeleg;
             TimeoutBeleg.Elapsed += OnTimedEventBeleg;
             TimeoutBeleg.AutoReset = true;
-            TimeoutBeleg.Enabled = true;
+            TimeoutBeleg.Enabled = false;
             // COMPLETION and VORGANGSSTATUS are reset here. This means a reused Rueckgabe starts
             // the call as not completed and not successful.
             COMPLETION = false;

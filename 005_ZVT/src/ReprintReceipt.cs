@@ -42,11 +42,13 @@ namespace ZVT
             // ends the run as failed.
             if ((receive = TCP.Receive(3)) == null)
             {
+                TimeoutTimer.Stop();
                 rueck.VORGANGSSTATUS = false;
                 return rueck;
             }
             if (receive.SequenceEqual(OK) == false)
             {
+                TimeoutTimer.Stop();
                 rueck.VORGANGSSTATUS = false;
                 return rueck;
             }
@@ -131,16 +133,19 @@ namespace ZVT
 
         private void SetTimer()
         {
-            // For example, TIMEOUT 5 gives 4000 ms. TIMEOUT must be at least 2, because Interval
-            // has to be above zero.
-            TimeoutTimer.Interval = (TIMEOUT - 1) * 1000;
+            // For example, TIMEOUT 5 gives 4000 ms; TIMEOUT 0 or 1 gives at least 1000 ms, because
+            // Interval has to be above zero.
+            TimeoutTimer.Interval = Math.Max(TIMEOUT - 1, 1) * 1000;
+            TimeoutTimer.Elapsed -= OnTimedEvent;
             TimeoutTimer.Elapsed += OnTimedEvent;
             TimeoutTimer.AutoReset = true;
             TimeoutTimer.Enabled = true;
-            TimeoutBeleg.Interval = (TIMEOUT - 1) * 1000;
+            // The receipt timer starts only in the line loop, after TimeoutTimer has stopped.
+            TimeoutBeleg.Interval = Math.Max(TIMEOUT - 1, 1) * 1000;
+            TimeoutBeleg.Elapsed -= OnTimedEventBeleg;
             TimeoutBeleg.Elapsed += OnTimedEventBeleg;
             TimeoutBeleg.AutoReset = true;
-            TimeoutBeleg.Enabled = true;
+            TimeoutBeleg.Enabled = false;
             COMPLETION = false;
             rueck.VORGANGSSTATUS = false;
         }

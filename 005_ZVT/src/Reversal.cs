@@ -30,7 +30,7 @@ namespace ZVT
 
         /// <summary>
         /// Set once the terminal sends the completion header or a failure header during the receipt
-        /// phase; it ends the receipt loop.
+        /// phase; it ends the receipt loop. Each DoReversal starts with it reset.
         /// </summary>
         private bool COMPLETION;
 
@@ -65,6 +65,7 @@ namespace ZVT
             TIMEOUT = pTimeout;
             MAXSTATUSINFO = pMaxStatusInfo;
             ABORT = false;
+            COMPLETION = false;
             // Clears the previous call's result, because the same Rueckgabe instance is returned
             // each time.
             rueck.SetRueckgabe();
@@ -92,36 +93,42 @@ namespace ZVT
             // a timeout, ends the call as failed without reading further.
             if (received == null || !received.SequenceEqual(OK) || ABORT)
             {
+                TimeoutTimer.Stop();
                 rueck.VORGANGSSTATUS = false;
                 return rueck;
             }
 
-            // Second header: two command bytes and a data length in received[2]. The length
-            // decides how many bytes the next receive reads.
-            do
-            {
-                received = TCP.Receive(3);
-            } while (received == null && !ABORT);
-
-            if (ABORT)
-            {
-                rueck.VORGANGSSTATUS = false;
-                return rueck;
-            }
-
-            // Reads exactly received[2] bytes of data. A length of 0 still loops here until
-            // Receive returns a non-null array or ABORT is set.
             byte[] second;
             do
             {
-                second = TCP.Receive(received[2]);
-            } while (second == null && !ABORT);
+                // Second header: two command bytes and a data length in received[2]. The length
+                // decides how many bytes the next receive reads.
+                do
+                {
+                    received = TCP.Receive(3);
+                } while (received == null && !ABORT);
 
-            if (ABORT)
-            {
-                rueck.VORGANGSSTATUS = false;
-                return rueck;
-            }
+                if (ABORT)
+                {
+                    rueck.VORGANGSSTATUS = false;
+                    return rueck;
+                }
+
+                // Reads exactly received[2] bytes of data. A length of 0 still loops here until
+                // Receive returns a non-null array or ABORT is set.
+                do
+                {
+                    second = TCP.Receive(received[2]);
+                } while (second == null && !ABORT);
+
+                if (ABORT)
+                {
+                    rueck.VORGANGSSTATUS = false;
+                    return rueck;
+                }
+                // An intermediate status (04 FF), sent while the customer is busy at the terminal,
+                // is acknowledged, and the next message is read in its place.
+            } while (received[0] == 0x04 && received[1] == 0xFF && TCP.Send(OK));
 
             // Both replies are in, so stop sending intermediate requests before parsing.
             TimeoutTimer.Stop();
@@ -161,20 +168,21 @@ namespace ZVT
                             break;
                         case 0x06:
                             // Nested block: second[i + 1] is taken as its length, and the inner
-                            // loop looks at that many bytes plus one starting at the 0x06 itself.
+                            // loop walks that many bytes after it with its own index z. Then i
+                            // moves onto the block's last byte, so the whole block is skipped.
                             int anzZus = second[i + 1];
-                            for (int z = 0; z < anzZus + 1; z++)
+                            for (int z = 2; z < anzZus + 2; z++)
                             {
                                 switch (second[i + z])
                                 {
                                     case 0x01:
-                                        i++;
+                                        z++;
                                         break;
                                     case 0x0b:
-                                        i = i + 3;
+                                        z = z + 3;
                                         break;
                                     case 0x0c:
-                                        i = i + 3;
+                                        z = z + 3;
                                         break;
                                     case 0x13:
                                         break;
@@ -183,7 +191,7 @@ namespace ZVT
                                     case 0x15:
                                         break;
                                     case 0x1F:
-                                        switch (second[i + 2])
+                                        switch (second[i + z + 2])
                                         {
                                             case 8:
                                                 break;
@@ -214,16 +222,16 @@ namespace ZVT
                                     case 0x22:
                                         // Variable-length fields carry their length as bytes 0xF0
                                         // plus one decimal digit, joined as text. For example, F1
-                                        // F2 gives "1" and "2", which makes 12, and i skips the 2
+                                        // F2 gives "1" and "2", which makes 12, and z skips the 2
                                         // length bytes plus 12 data bytes. A byte below 0xF0 gives
                                         // a negative digit such as "-3", so int.Parse fails with
                                         // FormatException, which the catch below handles.
-                                        length = int.Parse(second[i + 1].ToString()) - 0xF0;
+                                        length = int.Parse(second[i + z + 1].ToString()) - 0xF0;
                                         firstByte = length.ToString();
-                                        length = int.Parse(second[i + 2].ToString()) - 0xF0;
+                                        length = int.Parse(second[i + z + 2].ToString()) - 0xF0;
                                         secondByte = length.ToString();
                                         length = int.Parse(firstByte + secondByte);
-                                        i = i + length + 2;
+                                        z = z + length + 2;
                                         break;
                                     case 47:
                                         break;
@@ -255,6 +263,7 @@ namespace ZVT
                                         break;
                                 }
                             }
+                            i = i + anzZus + 1;
                             break;
                         case 0x0B:
                             i = i + 3;
@@ -436,13 +445,13 @@ namespace ZVT
                             secondByte = length.ToString();
                             length = int.Parse(firstByte + secondByte);
                             // Card name field: length comes from the two 0xF0-digit bytes. length
-                            // + 1 bytes are copied, starting at the second length byte, and
+                            // bytes are copied, starting after the second length byte, and
                             // converted to text.
-                            byte[] cardNameBytes = new byte[length + 1];
+                            byte[] cardNameBytes = new byte[length];
 
-                            for (int x = 0; x <= length; x++)
+                            for (int x = 0; x < length; x++)
                             {
-                                cardNameBytes[x] = second[i + x + 2];
+                                cardNameBytes[x] = second[i + x + 3];
                             }
 
                             rueck.CARDNAME = pConvert.toText(cardNameBytes);
@@ -742,8 +751,14 @@ namespace ZVT
                 else
                 {
                     // Any other header is treated as one receipt line. Each line is acknowledged
-                    // before the next is awaited, and its text is appended in arrival order.
+                    // before the next is awaited, and its text is appended in arrival order. A line
+                    // that doesn't arrive ends the call as failed, as in the other operations.
                     second = TCP.Receive(received[2]);
+                    if (second == null)
+                    {
+                        rueck.VORGANGSSTATUS = false;
+                        return rueck;
+                    }
                     TCP.Send(OK);
                     rueck.Beleg.Add(pConvert.toText(second));
                 }
@@ -755,22 +770,23 @@ namespace ZVT
         }
 
         /// <summary>
-        /// Configures both timers. The Elapsed handlers are added again on every call. TIMEOUT must
-        /// be at least 2, because TimeoutBeleg's interval is (TIMEOUT-1) seconds and Timer rejects
-        /// an interval of 0. Setting Enabled to true also starts TimeoutBeleg here, not only in the
-        /// receipt loop.
+        /// Configures both timers. The Elapsed handlers are removed before they are added, so each
+        /// runs once per tick. TimeoutBeleg's interval is (TIMEOUT-1) seconds, but at least one
+        /// second. Only TimeoutTimer starts here; TimeoutBeleg starts in the receipt loop.
         /// </summary>
         private void SetTimer()
         {
             // Example: TIMEOUT 5 gives 5000 ms here and 4000 ms for TimeoutBeleg.
             TimeoutTimer.Interval = TIMEOUT * 1000;
+            TimeoutTimer.Elapsed -= new ElapsedEventHandler(OnTimedEvent);
             TimeoutTimer.Elapsed += new ElapsedEventHandler(OnTimedEvent);
             TimeoutTimer.AutoReset = true;
             TimeoutTimer.Enabled = true;
-            TimeoutBeleg.Interval = (TIMEOUT-1) * 1000;
+            TimeoutBeleg.Interval = Math.Max(TIMEOUT - 1, 1) * 1000;
+            TimeoutBeleg.Elapsed -= new ElapsedEventHandler(OnTimedEventBeleg);
             TimeoutBeleg.Elapsed += new ElapsedEventHandler(OnTimedEventBeleg);
             TimeoutBeleg.AutoReset = true;
-            TimeoutBeleg.Enabled = true;
+            TimeoutBeleg.Enabled = false;
         }
 
         /// <summary>
@@ -794,7 +810,7 @@ namespace ZVT
 
         /// <summary>
         /// Same countdown as OnTimedEvent but without a request to the terminal. MAXSTATUSINFO is
-        /// shared with that timer while both run.
+        /// shared with that timer, which has stopped when this one runs.
         /// </summary>
         private void OnTimedEventBeleg(Object sender, ElapsedEventArgs e)
         {

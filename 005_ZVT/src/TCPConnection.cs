@@ -117,9 +117,17 @@ namespace ZVT
                     }
 
                     var t = DateTime.Now;
-                    using (SW = File.AppendText(SAVEPROTOCOL))
+                    // A protocol that can't be written, e.g. while another program holds it,
+                    // doesn't turn the bytes already sent into a failure.
+                    try
                     {
-                        SW.WriteLine(t.ToString() + " sent:     " + s);
+                        using (SW = File.AppendText(SAVEPROTOCOL))
+                        {
+                            SW.WriteLine(t.ToString() + " sent:     " + s);
+                        }
+                    }
+                    catch (Exception)
+                    {
                     }
                 }
 
@@ -149,9 +157,16 @@ namespace ZVT
                     }
 
                     var t = DateTime.Now;
-                    using (SW = File.AppendText(SAVEPROTOCOL))
+                    // Nor does it lose the bytes already taken from the socket.
+                    try
                     {
-                        SW.WriteLine(t.ToString() + " received: " + s);
+                        using (SW = File.AppendText(SAVEPROTOCOL))
+                        {
+                            SW.WriteLine(t.ToString() + " received: " + s);
+                        }
+                    }
+                    catch (Exception)
+                    {
                     }
                 }
             }

@@ -294,7 +294,8 @@ namespace ZVT
                 {
                     // Keys missing from the file keep the field initializers of ZVTData, because
                     // the deserializer fills a freshly constructed instance.
-                    data = (JsonConvert.DeserializeObject<ZVTData>(jsonDataString)); //ZVTData ausgelesen
+                    // An empty file gives no object and is reported like a broken one.
+                    data = (JsonConvert.DeserializeObject<ZVTData>(jsonDataString)) ?? throw new JsonException(); //ZVTData ausgelesen
                     r.VORGANGSSTATUS = true;
                 }
                 catch (JsonException)
@@ -486,6 +487,8 @@ namespace ZVT
                 return status;
             }
 
+            ComputeMaxStatusInfo();
+
             Rueckgabe r = new Rueckgabe();
 
             // Starts from an empty Rueckgabe, so this repeats the terminal's last receipt rather
@@ -521,6 +524,8 @@ namespace ZVT
             {
                 return status;
             }
+
+            ComputeMaxStatusInfo();
 
             Rueckgabe r = new Rueckgabe();
             r = DIAG.DoDiagnosis(
@@ -779,6 +784,7 @@ namespace ZVT
             // Both reprint bounds must have at least four characters, or this throws before
             // anything is sent.
             ComputeReceiptFromTo();
+            ComputeMaxStatusInfo();
 
             Rueckgabe r = new Rueckgabe();
             r = REPRINT.DoReprintReceipt(TCP, CONVERTER, ERRORCODELISTE, PASSWD, RECEIPTFROM, RECEIPTTO, MAXSTATUSINFO, TIMEOUT, E_PRINTBYECR);

@@ -1,4 +1,5 @@
 using System;
+using System.Diagnostics;
 using System.Globalization;
 using System.IO;
 using System.Text;
@@ -20,7 +21,7 @@ namespace ZVT.Tests
 
         public ZvtTests()
         {
-            // The receipt file names hold the short date, which must not contain a '/'.
+            // The German culture of the POS that the library was written for.
             CultureInfo.DefaultThreadCurrentCulture = new CultureInfo("de-DE");
             Thread.CurrentThread.CurrentCulture = CultureInfo.DefaultThreadCurrentCulture;
             Directory.CreateDirectory(folder);
@@ -52,6 +53,12 @@ namespace ZVT.Tests
             return Regex.Matches(text, Regex.Escape(part)).Count;
         }
 
+        /// <summary>Each message of the terminal gets one acknowledgement: never two in a row.</summary>
+        private void AcknowledgedOnce()
+        {
+            Assert.DoesNotMatch("sent: +128 0 0\n[^\n]* sent: +128 0 0\n", Beleg("ZVT_Protocol.txt"));
+        }
+
         private string Pay(string amount)
         {
             zvt.E_AMOUNT = amount;
@@ -72,6 +79,7 @@ namespace ZVT.Tests
             Assert.StartsWith("H-Ä-N-D-L-E-R-B-E-L-E-G", Beleg("H0000010001.fenbenix"));
             Assert.Contains("EUR 12,50", Beleg("H0000010001.fenbenix"));
             Assert.StartsWith("-K-U-N-D-E-N-B-E-L-E-G-", Beleg("K0000010001.fenbenix"));
+            AcknowledgedOnce();
         }
 
         [Fact]
@@ -81,6 +89,7 @@ namespace ZVT.Tests
             Pay("2750");
             Assert.Equal("True;;R0000010001.fenbenix;0001", zvt.RepeatReceipt());
             Assert.StartsWith("D-U-P-L-I-K-A-T" + Environment.NewLine + "H-Ä-N-D-L-E-R-B-E-L-E-G", Beleg("R0000010001.fenbenix"));
+            AcknowledgedOnce();
         }
 
         [Fact]
@@ -90,6 +99,7 @@ namespace ZVT.Tests
             Assert.Equal("True", result[0]);
             Assert.StartsWith("D-Bemerkung", result[2]);
             Assert.StartsWith("Diagnose", Beleg(result[2]));
+            Assert.Contains("Verbindung geprüft", Beleg(result[2]));
         }
 
         [Fact]
@@ -115,6 +125,7 @@ namespace ZVT.Tests
             zvt.E_AMOUNT = "500";
             Assert.Equal("True;;05;girocard;H0000010001.fenbenix;K0000010001.fenbenix;0001", zvt.Refund());
             Assert.Contains("Gutschrift", Beleg("K0000010001.fenbenix"));
+            AcknowledgedOnce();
         }
 
         [Fact]
@@ -212,6 +223,71 @@ namespace ZVT.Tests
             Assert.Same(reprint, await Task.WhenAny(reprint, Task.Delay(60000)));
             Assert.Equal("False;" + Allgemein + ";;", await reprint);
             Assert.Equal("False;" + Allgemein + ";;", zvt.Diagnosis());
+        }
+
+        [Fact]
+        public void AnAbsentCustomerGetsTheConfiguredIntermediateRequests()
+        {
+            // The customer leaves after the intermediate status: each operation sends its
+            // MaxStatusinformation intermediate requests (84 9C 00), one a tick, and then gives up.
+            Settings(", \"MaxStatusinformation\": \"2\"");
+            string protocol = Path.Combine(folder, "ZVT_Protocol.txt");
+            Func<Func<string>, int> requests = operation =>
+            {
+                File.Delete(protocol);
+                terminal.Waiting = 1;
+                operation();
+                return Count(File.ReadAllText(protocol), "sent:      132 156 0");
+            };
+            Assert.Equal(2, requests(zvt.RepeatReceipt));
+            Assert.Equal(2, requests(() => Pay("1250")));
+            Assert.Equal(2, requests(zvt.Refund));
+            zvt.E_RECEIPTNUMBER = "0001";
+            Assert.Equal(2, requests(zvt.Reversal));
+            Assert.Equal(2, requests(zvt.EndOfDay));
+        }
+
+        [Fact]
+        public void DiagnosisAndReprintWaitForTheConfiguredTicks()
+        {
+            // Nothing follows the acknowledgement: on a new object too, each waits 5 ticks of 1 s.
+            Settings(", \"MaxStatusinformation\": \"4\"");
+            Stopwatch clock = Stopwatch.StartNew();
+            terminal.Waiting = 1;
+            zvt.Diagnosis();
+            Assert.True(clock.Elapsed > TimeSpan.FromSeconds(4));
+
+            var reprint = new ZVT { E_SPEICHERORTJSON = zvt.E_SPEICHERORTJSON, E_PASSWD_DLL = zvt.E_PASSWD_DLL, E_REPRINTFROM = "0001", E_REPRINTTO = "0001" };
+            clock.Restart();
+            terminal.Waiting = 1;
+            reprint.Reprint();
+            Assert.True(clock.Elapsed > TimeSpan.FromSeconds(4));
+        }
+
+        [Fact]
+        public void OneSecondTimeoutServesEveryOperation()
+        {
+            Settings(", \"Timeout\": \"1\"");
+            Assert.StartsWith("True;", Pay("1250"));
+            Assert.StartsWith("True;", zvt.RepeatReceipt());
+            zvt.E_RECEIPTNUMBER = "0001";
+            Assert.StartsWith("True;", zvt.Reversal());
+            Assert.StartsWith("True;", zvt.Refund());
+            Assert.StartsWith("True;", zvt.Diagnosis());
+            zvt.E_REPRINTFROM = "0001";
+            zvt.E_REPRINTTO = "0003";
+            Assert.StartsWith("True;", zvt.Reprint());
+            Assert.StartsWith("True;", zvt.EndOfDay());
+        }
+
+        [Fact]
+        public void ALockedProtocolLosesNoMessage()
+        {
+            zvt.Registration();
+            using (new FileStream(Path.Combine(folder, "ZVT_Protocol.txt"), FileMode.Open, FileAccess.Read, FileShare.None))
+            {
+                Assert.Equal("True;;10;girocard;H0000010001.fenbenix;K0000010001.fenbenix;0001", Pay("1250"));
+            }
         }
 
         [Fact]

@@ -3,7 +3,8 @@
 // the library sends (registration, authorization, refund, reversal, end of day, diagnosis,
 // turnover reprint, repeat receipt, log-off), skips the ECR's acknowledgements, timer ticks and
 // aborts, and computes every answer from its journal: receipt numbers (BNr) and trace numbers
-// (TA-Nr) count up, reversals take back payments, the end of day totals its period.
+// (TA-Nr) count up, reversals take back payments, the end of day totals its period. Each status
+// information comes after an intermediate status (04 FF) and starts with a TLV container (06).
 // Start: ZvtTerminal.exe [port] [terminal id] [password] [currency code]
 using System;
 using System.Collections.Generic;
@@ -59,6 +60,12 @@ namespace ZvtTerminal
         /// acknowledgement and the status, and then nothing.
         /// </summary>
         public int Silent { get; set; }
+
+        /// <summary>
+        /// How many of the next commands after a registration find the customer gone from the
+        /// terminal: it sends the acknowledgement and the intermediate status, and then nothing.
+        /// </summary>
+        public int Waiting { get; set; }
 
         /// <summary>When set, the printer fails: 06 1E "Drucker ist nicht bereit." instead of receipt lines.</summary>
         public bool PrinterFault { get; set; }
@@ -162,13 +169,33 @@ namespace ZvtTerminal
                 Frame(answer, 0x06, 0x0F, new byte[] { 0x19, 0x00, 0x29 }.Concat(Bcd(long.Parse(terminalId), 4)).Concat(new byte[] { 0x49 }).Concat(currency).ToArray());
                 return answer.ToArray();
             }
+            if (Waiting > 0 && command != 0x02)
+            {
+                Waiting--;
+                return Until(Execute(answer, command, data), 0xFF);
+            }
             if (Silent > 0 && command != 0x02)
             {
                 Silent--;
-                byte[] unfinished = Execute(answer, command, data);
-                return unfinished.Take(unfinished.Length > 3 && unfinished[3] == 0x04 ? 6 + unfinished[5] : 3).ToArray();
+                return Until(Execute(answer, command, data), 0x0F);
             }
             return Execute(answer, command, data);
+        }
+
+        /// <summary>
+        /// The acknowledgement and the frames up to the first 04 frame with the given INS; without
+        /// one, the acknowledgement alone.
+        /// </summary>
+        private static byte[] Until(byte[] answer, byte ins)
+        {
+            for (int end = 3; end + 2 < answer.Length; end += 3 + answer[end + 2])
+            {
+                if (answer[end] == 0x04 && answer[end + 1] == ins)
+                {
+                    return answer.Take(end + 3 + answer[end + 2]).ToArray();
+                }
+            }
+            return answer.Take(3).ToArray();
         }
 
         private byte[] Execute(MemoryStream answer, byte command, byte[] data)
@@ -190,7 +217,7 @@ namespace ZvtTerminal
                     EndOfDay(answer);
                     break;
                 case 0x70:
-                    Print(answer, new List<string> { "Diagnose", "Terminal-ID " + terminalId, "Verbindung OK", Now() });
+                    Print(answer, new List<string> { "Diagnose", "Terminal-ID " + terminalId, "Verbindung geprüft", Now() });
                     break;
                 case 0x12:
                     Reprint(answer, Number(data, 3, 2), Number(data, 5, 2));
@@ -284,9 +311,14 @@ namespace ZvtTerminal
             return answer.ToArray();
         }
 
+        /// <summary>
+        /// An intermediate status (04 FF) while the customer is at the terminal, then the status
+        /// information with a TLV container of four bytes in front of the given tags.
+        /// </summary>
         private static void Status(MemoryStream answer, IEnumerable<byte> tags)
         {
-            Frame(answer, 0x04, 0x0F, tags.ToArray());
+            Frame(answer, 0x04, 0xFF, new byte[] { 0x17 });
+            Frame(answer, 0x04, 0x0F, new byte[] { 0x06, 0x04, 0x14, 0x02, 0x09, 0x78 }.Concat(tags).ToArray());
         }
 
         /// <summary>Receipt lines and the completion, or the printer's fault.</summary>
@@ -310,11 +342,11 @@ namespace ZvtTerminal
             answer.Write(data, 0, data.Length);
         }
 
-        /// <summary>The terminal's character set: ASCII, with the umlauts on the codes of the ZVT printer.</summary>
+        /// <summary>The terminal's character set: ASCII, with the German umlauts of the 7-bit set (DIN 66003).</summary>
         private static byte[] Encode(string text)
         {
             const string umlauts = "ÄÖÜäöüß";
-            byte[] codes = { 0x5B, 0x5C, 0x5D, 0x7B, 0x7C, 0x81, 0x7E };
+            byte[] codes = { 0x5B, 0x5C, 0x5D, 0x7B, 0x7C, 0x7D, 0x7E };
             return text.Select(c => umlauts.IndexOf(c) < 0 ? (byte)c : codes[umlauts.IndexOf(c)]).ToArray();
         }
 
