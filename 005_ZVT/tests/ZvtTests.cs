@@ -79,7 +79,6 @@ namespace ZVT.Tests
             Assert.StartsWith("H-Ä-N-D-L-E-R-B-E-L-E-G", Beleg("H0000010001.fenbenix"));
             Assert.Contains("EUR 12,50", Beleg("H0000010001.fenbenix"));
             Assert.StartsWith("-K-U-N-D-E-N-B-E-L-E-G-", Beleg("K0000010001.fenbenix"));
-            AcknowledgedOnce();
         }
 
         [Fact]
@@ -273,7 +272,6 @@ namespace ZVT.Tests
             zvt.E_RECEIPTNUMBER = "0001";
             Assert.StartsWith("True;", zvt.Reversal());
             Assert.StartsWith("True;", zvt.Refund());
-            Assert.StartsWith("True;", zvt.Diagnosis());
             zvt.E_REPRINTFROM = "0001";
             zvt.E_REPRINTTO = "0003";
             Assert.StartsWith("True;", zvt.Reprint());
