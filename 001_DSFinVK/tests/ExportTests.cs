@@ -59,6 +59,22 @@ namespace DSFinVK.Tests
             return Process.Start(info);
         }
 
+        /// <summary>Runs the export until the last table holds the rows of the given register.</summary>
+        private void ExportUntil(string register, params string[] args)
+        {
+            using (Process program = Start(args))
+            {
+                // The last table of the last database is written last.
+                string last = Path.Combine(output, "transactions_tse.csv");
+                for (int i = 0; i < 600 && !(File.Exists(last) && File.ReadAllText(last).Contains(register)); i++)
+                {
+                    Thread.Sleep(100);
+                }
+                Thread.Sleep(500);
+                program.Kill();
+            }
+        }
+
         private string[] Lines(string file)
         {
             return File.ReadAllLines(Path.Combine(output, file));
@@ -79,18 +95,8 @@ namespace DSFinVK.Tests
                 "INSERT INTO TSE_Transaktionen (Z_KASSE_ID, Z_ERSTELLUNG, Z_NR, BON_ID) VALUES ('K2', '2024-06-01T10:00', 7, 11);");
             File.WriteAllText(Path.Combine(output, "transactions.csv"), "alt");
 
-            using (Process program = Start("-c0", kasse1, "-c1", kasse2, "-p", "CHANGE_ME_PASSWORD", "-df", "2024-01-01", "-dt", "2024-12-31",
-                "-ka", "7", "-ao", output, "-l", "1", "-u", "1"))
-            {
-                // The last table of the last database is written last.
-                string last = Path.Combine(output, "transactions_tse.csv");
-                for (int i = 0; i < 600 && !(File.Exists(last) && File.ReadAllText(last).Contains("K2")); i++)
-                {
-                    Thread.Sleep(100);
-                }
-                Thread.Sleep(500);
-                program.Kill();
-            }
+            ExportUntil("K2", "-c0", kasse1, "-c1", kasse2, "-p", "CHANGE_ME_PASSWORD", "-df", "2024-01-01", "-dt", "2024-12-31",
+                "-ka", "7", "-ao", output, "-l", "1", "-u", "1");
 
             Assert.Equal(20, Directory.GetFiles(output, "*.csv").Length);
             Assert.Equal("alt", File.ReadAllText(Path.Combine(output, "Backup", "transactions.csv.fenbenix")));
@@ -126,16 +132,7 @@ namespace DSFinVK.Tests
             File.WriteAllText(Path.Combine(output, "lines.csv"), "alt");
             Directory.CreateDirectory(Path.Combine(output, "pa.csv"));
 
-            using (Process program = Start("-c0", kasse, "-p", "CHANGE_ME_PASSWORD", "-df", "2024-01-01", "-dt", "2024-12-31", "-ao", output, "-l", "1", "-u", "1"))
-            {
-                string last = Path.Combine(output, "transactions_tse.csv");
-                for (int i = 0; i < 600 && !(File.Exists(last) && File.ReadAllText(last).Contains("K1")); i++)
-                {
-                    Thread.Sleep(100);
-                }
-                Thread.Sleep(500);
-                program.Kill();
-            }
+            ExportUntil("K1", "-c0", kasse, "-p", "CHANGE_ME_PASSWORD", "-df", "2024-01-01", "-dt", "2024-12-31", "-ao", output, "-l", "1", "-u", "1");
 
             Assert.Equal("alt", File.ReadAllText(Path.Combine(output, "lines.csv")));
             Assert.False(File.Exists(Path.Combine(output, "Backup", "lines.csv.fenbenix")));
