@@ -231,9 +231,9 @@ Public Class CustomerDisplayControllerTests
         Assert.False(WillkommenVorne())
         Warten(5000, AddressOf WillkommenVorne)
         Assert.True(WillkommenVorne())
-        Assert.Equal("0,00", Anzeige.KundenDisplay.LabelKundenGridSummePreis.Text)
-        ' The payment rows are cleared for the next sale.
+        ' The sale is reset for the next one: the sum and the payment rows are cleared.
         Warten(500)
+        Assert.Equal("0,00", Anzeige.KundenDisplay.LabelKundenGridSummePreis.Text)
         Assert.Empty(Zeilen())
     End Sub
 
