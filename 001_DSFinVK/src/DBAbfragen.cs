@@ -47,8 +47,8 @@ namespace DSFinVK
         /// </summary>
         public DataTable DBAbfrage(string Table, ArrayList WhereFirst, ArrayList Sign, ArrayList WhereSecond, int limit, int offset, bool WhereFirstIsField)
         {
-            string connetionString = Form1.I_CONNECTIONSTRING;
-            OleDbConnection conn = new OleDbConnection(connetionString);
+            string connectionString = Form1.I_CONNECTIONSTRING;
+            OleDbConnection conn = new OleDbConnection(connectionString);
             OleDbCommand command = new OleDbCommand();
             StringBuilder tmp = new StringBuilder();
             for (int i = 0; i <= WhereFirst.Count - 1; i++)
@@ -136,7 +136,7 @@ namespace DSFinVK
                 oleda.Dispose();
             }
             // Forces a full, blocking collection after every query.
-            Dispose();
+            CollectGarbage();
             return dtblGrid;
         }
         /// <summary>
@@ -145,8 +145,8 @@ namespace DSFinVK
         /// </summary>
         public int DBAbfragenCount(string Table, ArrayList WhereFirst, ArrayList Sign, ArrayList WhereSecond, bool WhereFirstIsField)
         {
-            string connetionString = Form1.I_CONNECTIONSTRING;
-            OleDbConnection conn = new OleDbConnection(connetionString);
+            string connectionString = Form1.I_CONNECTIONSTRING;
+            OleDbConnection conn = new OleDbConnection(connectionString);
             OleDbCommand command = new OleDbCommand();
             StringBuilder tmp = new StringBuilder();
             for (int i = 0; i <= WhereFirst.Count - 1; i++)
@@ -216,14 +216,14 @@ namespace DSFinVK
                 conn.Dispose();
                 command.Dispose();
             }
-            Dispose();
+            CollectGarbage();
             return anz;
         }
-        #region "IDisposable Support"
+        #region "Garbage collection"
         /// <summary>
-        /// Private helper, not IDisposable; forces a blocking full collection.
+        /// Forces a blocking full collection.
         /// </summary>
-        private void Dispose()
+        private void CollectGarbage()
         {
             GC.Collect(3, GCCollectionMode.Forced);
             GC.WaitForFullGCComplete();

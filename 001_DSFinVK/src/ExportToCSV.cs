@@ -52,7 +52,7 @@ namespace DSFinVK
             GC.WaitForFullGCComplete();
             if (Content.Rows.Cast<DataRow>().Count() != 0)
             {
-                File.AppendAllText(pSaveTo + @"\" + DateiName, string.Join(Environment.NewLine, Content.Rows.Cast<DataRow>().Cast<DataRow>().Select(row => string.Join(";", Content.Columns.Cast<DataColumn>().Cast<DataColumn>().Select(column => Feld(row[column.ColumnName]))))) + Environment.NewLine, Encoding.UTF8);
+                File.AppendAllText(pSaveTo + @"\" + DateiName, string.Join(Environment.NewLine, Content.Rows.Cast<DataRow>().Select(row => string.Join(";", Content.Columns.Cast<DataColumn>().Select(column => Feld(row[column.ColumnName]))))) + Environment.NewLine, Encoding.UTF8);
             }
             // Leaves an empty file so every expected CSV exists even without rows.
             if (!File.Exists(pSaveTo + @"\" + DateiName)) { File.AppendAllText(pSaveTo + @"\" + DateiName, ""); }

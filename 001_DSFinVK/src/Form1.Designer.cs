@@ -23,7 +23,7 @@ namespace DSFinVK
         internal static string I_UEBERSCHRIFT = "";
 
 
-        private System.ComponentModel.BackgroundWorker BackgroundWorkwer1;
+        private System.ComponentModel.BackgroundWorker BackgroundWorker1;
         internal System.Windows.Forms.Button buttonClose;
         internal System.Windows.Forms.ProgressBar progressBar1;
         internal System.Windows.Forms.Label LabelAnzeige;
@@ -45,13 +45,13 @@ namespace DSFinVK
         /// </summary>
         private int Export()
         {
-            BackgroundWorkwer1 = new System.ComponentModel.BackgroundWorker();
+            BackgroundWorker1 = new System.ComponentModel.BackgroundWorker();
             if (passwdSave.Equals(I_PASSWD))
             {
                 Show();
-                BackgroundWorkwer1.DoWork += new System.ComponentModel.DoWorkEventHandler(Run_Do);
-                BackgroundWorkwer1.WorkerSupportsCancellation = true;
-                BackgroundWorkwer1.RunWorkerAsync();
+                BackgroundWorker1.DoWork += new System.ComponentModel.DoWorkEventHandler(Run_Do);
+                BackgroundWorker1.WorkerSupportsCancellation = true;
+                BackgroundWorker1.RunWorkerAsync();
                 return ERR;
             }
             else
@@ -75,11 +75,11 @@ namespace DSFinVK
             }
             progressBar1.Invoke(new MethodInvoker(() => progressBar1.Visible = false)); 
             LabelAnzeige.Invoke(new MethodInvoker(() => { 
-                LabelAnzeige.Font = new System.Drawing.Font("Verdana", (System.Convert.ToInt32(Width / System.Convert.ToInt32(Height) * 5)));
+                LabelAnzeige.Font = new System.Drawing.Font("Verdana", Width / Height * 5);
                 LabelAnzeige.Text = ERR == 0 ? "Fertig." : "Fehler " + ERR + "."; 
                 LabelAnzeige.Location = new System.Drawing.Point((Width / 2) - LabelAnzeige.Width / 2, (Height / 2) - LabelAnzeige.Height); }));
             Invoke(new MethodInvoker(() => buttonClose.Visible = true));
-            BackgroundWorkwer1.CancelAsync();
+            BackgroundWorker1.CancelAsync();
             try
             {
                 Cursor = Cursors.Default;
