@@ -115,10 +115,6 @@ Public Class CustomerDisplayController
 
             If l.Where(Function(art) art.position = position).Any = True Then
                 'PopUp Vorbereiten - stoppen, falls möglich
-                Dim PopUpMenge As String = l.Select(Function(po) If(po.position = position, po.menge.ToString, "")).ToString
-                Dim PopUpArtikelname As String = l.Select(Function(po) If(po.position = position, po.artikelname.ToString, "")).ToString
-                Dim PopUpPreis As String = l.Select(Function(po) If(po.position = position, po.preis.ToString, "")).ToString
-
                 KundenDisplay.LabelNachricht.Text = menge & "     " & Artikelname & "     " & preis
                 ' This centres the message under the title. Example: a panel 960 wide and a label
                 ' 400 wide give x = 280.
@@ -156,7 +152,7 @@ Public Class CustomerDisplayController
     ''' down, the panel moves 1 px every 5 ms until its top is below 0. Example: a 100 px panel
     ''' starting at -100 needs about 0.5 s.
     ''' </summary>
-    Private Sub BgwPanelPopUp_function() Handles BgwPanelPopUp.DoWork
+    Private Sub BgwPanelPopUp_DoWork() Handles BgwPanelPopUp.DoWork
         If PanelDirection = True Then
             Do Until KundenDisplay.PanelPopUp.Location.Y > 0
                 KundenDisplay.PanelPopUp.Invoke(Sub() KundenDisplay.PanelPopUp.Location = New Point(KundenDisplay.PanelPopUp.Location.X, KundenDisplay.PanelPopUp.Location.Y + 1))
@@ -198,7 +194,7 @@ Public Class CustomerDisplayController
         'Stopp-Wert von 10 Sekunden zum Verschwinden
 
         'Panel auf und dann wieder zur Ursprungsposition
-        'Händel: BgwPanelPopUp_function
+        'Händel: BgwPanelPopUp_DoWork
         PanelDirection = False
         If BgwPanelPopUp.IsBusy = False Then
             BgwPanelPopUp.RunWorkerAsync()
@@ -324,17 +320,17 @@ Public Class CustomerDisplayController
                 ' A number outside Screen.AllScreens throws, and the catch falls back to the first
                 ' screen. In both paths Size ends up as the screen's full width and height.
                 KundenDisplay.Location = Screen.AllScreens(Bildschirmnummer - 1).Bounds.Location
-                Dim ScreenHeight As Integer = Screen.AllScreens(Bildschirmnummer - 1).Bounds.Width
-                Dim ScreenWidth As Integer = Screen.AllScreens(Bildschirmnummer - 1).Bounds.Height
-                KundenDisplay.Size = New System.Drawing.Size(ScreenHeight, ScreenWidth)
+                Dim ScreenWidth As Integer = Screen.AllScreens(Bildschirmnummer - 1).Bounds.Width
+                Dim ScreenHeight As Integer = Screen.AllScreens(Bildschirmnummer - 1).Bounds.Height
+                KundenDisplay.Size = New System.Drawing.Size(ScreenWidth, ScreenHeight)
 
             Catch ex As Exception
                 MsgBox("Der angegebene Bildschirm ist nicht vorhanden. Das Kundendisplay  wird auf dem Bildschirm 1 angezeigt.")
 
                 KundenDisplay.Location = Screen.AllScreens(0).Bounds.Location
-                Dim ScreenHeight As Integer = Screen.AllScreens(0).Bounds.Width
-                Dim ScreenWidth As Integer = Screen.AllScreens(0).Bounds.Height
-                KundenDisplay.Size = New System.Drawing.Size(ScreenHeight, ScreenWidth)
+                Dim ScreenWidth As Integer = Screen.AllScreens(0).Bounds.Width
+                Dim ScreenHeight As Integer = Screen.AllScreens(0).Bounds.Height
+                KundenDisplay.Size = New System.Drawing.Size(ScreenWidth, ScreenHeight)
 
             End Try
 
@@ -558,7 +554,7 @@ Public Class CustomerDisplayController
         KundenDisplay.PanelKundenGrid.Controls.Add(LabelArrayArtikelname(i))
     End Sub
 
-    Private Sub LabelMengeErstellen(ByVal i)
+    Private Sub LabelMengeErstellen(i As Integer)
         LabelArrayMenge(i) = New Label
         With LabelArrayMenge(i)
             .Name = "Label" & i
@@ -659,10 +655,10 @@ Public Class CustomerDisplayController
             ' index 1 does not exist and the catch shows five places, so "2" becomes "2,00000".
             ' The split assumes the comma is the decimal separator of the culture that
             ' Double.Parse uses.
-            Dim aBegegnungsarray() As String = vbmenge.Split(",")
+            Dim MengeTeile() As String = vbmenge.Split(",")
             Try
 
-                If aBegegnungsarray(1).Count > 2 Then
+                If MengeTeile(1).Count > 2 Then
                     LabelArrayMenge(i).Text = Format(Double.Parse(vbmenge), "##,##0.00000")
                 Else
                     LabelArrayMenge(i).Text = Format(Double.Parse(vbmenge), "##,##0.00")
@@ -995,9 +991,7 @@ Public Class CustomerDisplayController
     ''' This returns the version of the assembly that contains this class.
     ''' </summary>
     Public Function Version()
-        Dim vbVersion As System.Version = System.Reflection.Assembly.GetExecutingAssembly.GetName.Version
-        Dim vbversionRueckgabe = vbVersion.ToString
-        Return vbversionRueckgabe
+        Return System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.ToString
     End Function
 
     ''' <summary>
