@@ -18,7 +18,7 @@ namespace ZVT
         byte[] SENDINTERMEDIATE = new byte[] { 0x84, 0x9C, 0x00 };
         byte[] OK               = new byte[] { 0x80, 0x00, 0x00 };
         byte[] ABBRUCH          = new byte[] { 0x84, 0xFF, 0x00 };
-        byte[] COMPLETIOTIONBYTE  = new byte[] { 0x06, 0x0F };
+        byte[] COMPLETIONBYTE = new byte[] { 0x06, 0x0F };
         byte[] TRANSACTIONFAILED  = new byte[] { 0x06, 0x1E };
         byte[] STATUSINFORMATION = new byte[] { 0x04, 0x0F };
         byte[] ABORTBYTE = new byte[] { 0x06, 0xB6, 0x00 };
@@ -107,9 +107,9 @@ namespace ZVT
         //AUTHORIZATION
         public Rueckgabe SendTransaction(TCPConnection pTcp, ErrorCodeList pErrorCodeListe, Converter pConvert, byte[] pAmount, byte[] pCurrencyCode, byte pTimeout, byte pMaxStatusInfo, string pPrintByEcr)
         {
-            byte[] RESIVE;
-            byte[] RESIVE2;
-            byte[] RESIVE3;
+            byte[] HEADER;
+            byte[] FIELD;
+            byte[] DATA;
 
             TCP = pTcp;
             ERRORCODELISTE = pErrorCodeListe;
@@ -139,12 +139,12 @@ namespace ZVT
             {
                 // Waits for the three-byte acknowledgement and retries on null until the timer
                 // flags ABORT.
-                RESIVE = TCP.Receive(3);
-            } while (RESIVE == null && !ABORT);
+                HEADER = TCP.Receive(3);
+            } while (HEADER == null && !ABORT);
 
             // Anything other than an exact 80 00 00 reply is treated as a refusal and answered
             // with the abort message.
-            if (RESIVE == null || !RESIVE.SequenceEqual(OK) || ABORT)
+            if (HEADER == null || !HEADER.SequenceEqual(OK) || ABORT)
             {
                 TimeoutTimer.Stop();
                 TCP.Send(ABORTBYTE);
@@ -158,8 +158,8 @@ namespace ZVT
                 {
                     // Reads the three-byte header of the next message. Its third byte is the
                     // payload length used just below.
-                    RESIVE = TCP.Receive(3);
-                } while (RESIVE == null && !ABORT);
+                    HEADER = TCP.Receive(3);
+                } while (HEADER == null && !ABORT);
 
                 if (ABORT)
                 {
@@ -170,8 +170,8 @@ namespace ZVT
 
                 do
                 {
-                    RESIVE3 = TCP.Receive(RESIVE[2]);
-                } while (RESIVE3 == null && !ABORT);
+                    DATA = TCP.Receive(HEADER[2]);
+                } while (DATA == null && !ABORT);
 
                 if (ABORT)
                 {
@@ -181,7 +181,7 @@ namespace ZVT
                 }
                 // An intermediate status (04 FF), sent while the customer is busy at the
                 // terminal, is acknowledged, and the next message is read in its place.
-            } while (RESIVE[0] == 0x04 && RESIVE[1] == 0xFF && TCP.Send(OK));
+            } while (HEADER[0] == 0x04 && HEADER[1] == 0xFF && TCP.Send(OK));
 
             // The intermediate requests are no longer needed once a full message is in. From here
             // each receipt message has its own timeout.
@@ -189,17 +189,14 @@ namespace ZVT
 
             // Only the first two header bytes are compared. The third byte is the length and
             // differs from one message to the next.
-            if (RESIVE[0] == STATUSINFORMATION[0] && RESIVE[1] == STATUSINFORMATION[1])
+            if (HEADER[0] == STATUSINFORMATION[0] && HEADER[1] == STATUSINFORMATION[1])
             {
                 int i = 0;
-                while (i < RESIVE3.Length)
+                while (i < DATA.Length)
                 {
                     int LL = 0;
-                    string LLL1 = "";
-                    string LLL2 = "";
-                    string LLL3 = "";
 
-                    switch (RESIVE3[i])
+                    switch (DATA[i])
                     {
                         case 0x01:
                         case 0x02:
@@ -232,19 +229,19 @@ namespace ZVT
                         case 0x06:
                             // Needs the length byte after tag 0x06. A truncated frame ends the
                             // scan and does not read past the end.
-                            if (i + 1 >= RESIVE3.Length)
+                            if (i + 1 >= DATA.Length)
                             {
-                                i = RESIVE3.Length;
+                                i = DATA.Length;
                                 break;
                             }
-                            int LEN = RESIVE3[i + 1];
+                            int LEN = DATA[i + 1];
                             // Walks the LEN bytes of the nested block with its own index ii, which
                             // the nested cases move forward; both bounds stop the walk at the end
                             // of the block or of the buffer. Then i moves onto the block's last
                             // byte, so the whole container is skipped.
-                            for (int ii = 2; ii < LEN + 2 && i + ii < RESIVE3.Length; ii++)
+                            for (int ii = 2; ii < LEN + 2 && i + ii < DATA.Length; ii++)
                             {
-                                switch (RESIVE3[i + ii])
+                                switch (DATA[i + ii])
                                 {
                                     case 0x01:
                                         ii = ii + 1;
@@ -254,7 +251,7 @@ namespace ZVT
                                         ii = ii + 3;
                                         break;
                                     case 0x22:
-                                        if (!TryReadLength(RESIVE3, i + ii + 1, 2, out LL))
+                                        if (!TryReadLength(DATA, i + ii + 1, 2, out LL))
                                         {
                                             ii = LEN + 2;
                                             break;
@@ -303,9 +300,9 @@ namespace ZVT
                         case 0xF6:
                         case 0xF7:
                         case 0xF8:
-                            if (!TryReadLength(RESIVE3, i + 1, 2, out LL))
+                            if (!TryReadLength(DATA, i + 1, 2, out LL))
                             {
-                                i = RESIVE3.Length;
+                                i = DATA.Length;
                                 break;
                             }
                             i = i + (LL + 2);
@@ -315,29 +312,29 @@ namespace ZVT
                         case 0x3C:
                         case 0x60:
                         case 0xAF:
-                            if (!TryReadLength(RESIVE3, i + 1, 3, out LL))
+                            if (!TryReadLength(DATA, i + 1, 3, out LL))
                             {
-                                i = RESIVE3.Length;
+                                i = DATA.Length;
                                 break;
                             }
                             i = i + (LL + 3);
                             break;
                         case 0x27:
-                            if (i + 1 >= RESIVE3.Length)
+                            if (i + 1 >= DATA.Length)
                             {
-                                i = RESIVE3.Length;
+                                i = DATA.Length;
                                 break;
                             }
                             // A zero result code marks the transaction as successful; the block is
                             // acknowledged once, after the scan. Any other value is looked up as
                             // error text.
-                            if (RESIVE3[i + 1] == 0)
+                            if (DATA[i + 1] == 0)
                             {
                                 RUECK.VORGANGSSTATUS = true;
                             }
                             else
                             {
-                                var UniqueError = ERRORCODELISTE.ErrorMessages.Cast<ErrorCode>().Where(error => error.ErrorByte == RESIVE3[i + 1]).Select(error => error.ErrorDescription);
+                                var UniqueError = ERRORCODELISTE.ErrorMessages.Cast<ErrorCode>().Where(error => error.ErrorByte == DATA[i + 1]).Select(error => error.ErrorDescription);
                                 if (UniqueError.Count() != 0)
                                 {
                                     RUECK.ERROR = UniqueError.First();
@@ -365,48 +362,48 @@ namespace ZVT
                             i = i + 8;
                             break;
                         case 0x41:
-                            if (i + 1 >= RESIVE3.Length)
+                            if (i + 1 >= DATA.Length)
                             {
-                                i = RESIVE3.Length;
+                                i = DATA.Length;
                                 break;
                             }
-                            RUECK.CARDTYPE[1] = RESIVE3[i + 1];
+                            RUECK.CARDTYPE[1] = DATA[i + 1];
                             i = i + 1;
                             break;
                         case 0x87:
-                            if (i + 2 >= RESIVE3.Length)
+                            if (i + 2 >= DATA.Length)
                             {
-                                i = RESIVE3.Length;
+                                i = DATA.Length;
                                 break;
                             }
-                            RESIVE2 = new byte[] { RESIVE3[i + 1], RESIVE3[i + 2] };
-                            RUECK.BELEGNUMMER_HAENDLER = BitConverter.ToString(RESIVE2).Replace("-", string.Empty);
+                            FIELD = new byte[] { DATA[i + 1], DATA[i + 2] };
+                            RUECK.BELEGNUMMER_HAENDLER = BitConverter.ToString(FIELD).Replace("-", string.Empty);
                             i = i + 2;
                             break;
                         case 0x8A:
-                            if (i + 1 >= RESIVE3.Length)
+                            if (i + 1 >= DATA.Length)
                             {
-                                i = RESIVE3.Length;
+                                i = DATA.Length;
                                 break;
                             }
-                            RUECK.CARDTYPE[0] = (RESIVE3[i + 1]);
+                            RUECK.CARDTYPE[0] = (DATA[i + 1]);
                             i = i + 1;
                             break;
                         case 0x8B:
-                            if (!TryReadLength(RESIVE3, i + 1, 2, out LL))
+                            if (!TryReadLength(DATA, i + 1, 2, out LL))
                             {
-                                i = RESIVE3.Length;
+                                i = DATA.Length;
                                 break;
                             }
 
                             // Copies up to LL bytes that follow the two length bytes and clamps the
                             // count to the bytes left, so a short frame gives a shorter name and
                             // does not throw.
-                            RESIVE2 = new byte[Math.Min(LL, RESIVE3.Length - (i + 3))];
-                            for (int ii = 0; ii < RESIVE2.Length; ii++)
-                                RESIVE2[ii] = RESIVE3[i + ii + 3];
+                            FIELD = new byte[Math.Min(LL, DATA.Length - (i + 3))];
+                            for (int ii = 0; ii < FIELD.Length; ii++)
+                                FIELD[ii] = DATA[i + ii + 3];
 
-                            RUECK.CARDNAME = CONVERT.toText(RESIVE2);
+                            RUECK.CARDNAME = CONVERT.toText(FIELD);
                             // Skips the two length bytes and the name itself. The loop's i++ then
                             // moves on to the next tag.
                             i = i + (LL + 2);
@@ -422,11 +419,11 @@ namespace ZVT
 
                 TCP.Send(OK);
             }
-            else if (RESIVE[0] == TRANSACTIONFAILED[0] && RESIVE[1] == TRANSACTIONFAILED[1])
+            else if (HEADER[0] == TRANSACTIONFAILED[0] && HEADER[1] == TRANSACTIONFAILED[1])
             {
                 // The first data byte of the failure message is the result code. An empty payload
                 // matches nothing and takes the fallback text.
-                var UniqueError = ERRORCODELISTE.ErrorMessages.Cast<ErrorCode>().Where(error => RESIVE3.Length > 0 && error.ErrorByte == RESIVE3[0]).Select(error => error.ErrorDescription);
+                var UniqueError = ERRORCODELISTE.ErrorMessages.Cast<ErrorCode>().Where(error => DATA.Length > 0 && error.ErrorByte == DATA[0]).Select(error => error.ErrorDescription);
                 if (UniqueError.Count() != 0)
                 {
                     RUECK.ERROR = UniqueError.First();
@@ -450,36 +447,36 @@ namespace ZVT
 
                 do
                 {
-                    RESIVE = TCP.Receive(3);
-                } while (RESIVE == null && !ABORT);
+                    HEADER = TCP.Receive(3);
+                } while (HEADER == null && !ABORT);
                 // Stopped straight after each receive so the countdown does not run while a
                 // message is being handled.
                 TimeoutBeleg.Stop();
 
-                if (RESIVE == null || ABORT)
+                if (HEADER == null || ABORT)
                 {
                     TCP.Send(ABORTBYTE);
                     RUECK.VORGANGSSTATUS = false;
                     return RUECK;
                 }
 
-                if (RESIVE[0] == COMPLETIOTIONBYTE[0] && RESIVE[1] == COMPLETIOTIONBYTE[1])
+                if (HEADER[0] == COMPLETIONBYTE[0] && HEADER[1] == COMPLETIONBYTE[1])
                 {
                     COMPLETION = true;
                     RUECK.BELEGCOMPLETE = true;
                     break;
                 }
 
-                if (RESIVE[0] == TRANSACTIONFAILED[0] && RESIVE[1] == TRANSACTIONFAILED[1])
+                if (HEADER[0] == TRANSACTIONFAILED[0] && HEADER[1] == TRANSACTIONFAILED[1])
                 {
-                    RESIVE3 = TCP.Receive(RESIVE[2]);
-                    if (RESIVE3 == null)
+                    DATA = TCP.Receive(HEADER[2]);
+                    if (DATA == null)
                     {
                         TCP.Send(ABORTBYTE);
                         RUECK.VORGANGSSTATUS = false;
                         return RUECK;
                     }
-                    var UniqueError = ERRORCODELISTE.ErrorMessages.Cast<ErrorCode>().Where(error => RESIVE3.Length > 0 && error.ErrorByte == RESIVE3[0]).Select(error => error.ErrorDescription);
+                    var UniqueError = ERRORCODELISTE.ErrorMessages.Cast<ErrorCode>().Where(error => DATA.Length > 0 && error.ErrorByte == DATA[0]).Select(error => error.ErrorDescription);
                     if (UniqueError.Count() != 0)
                     {
                         RUECK.ERROR = UniqueError.First();
@@ -497,8 +494,8 @@ namespace ZVT
                 // Any message that is neither completion nor failure has its payload read. Only
                 // receipt lines are kept, and other messages are ignored without an
                 // acknowledgement.
-                RESIVE3 = TCP.Receive(RESIVE[2]);
-                if (RESIVE3 == null)
+                DATA = TCP.Receive(HEADER[2]);
+                if (DATA == null)
                 {
                     // A payload that does not arrive returns with the receipt marked incomplete,
                     // and no abort is sent here.
@@ -507,10 +504,10 @@ namespace ZVT
                 }
 
                 // Each receipt line is acknowledged and appended in order of arrival.
-                if (RESIVE[0] == BELEGBYTE[0] && RESIVE[1] == BELEGBYTE[1])
+                if (HEADER[0] == BELEGBYTE[0] && HEADER[1] == BELEGBYTE[1])
                 {
                     TCP.Send(OK);
-                    RUECK.Beleg.Add(CONVERT.toText(RESIVE3));
+                    RUECK.Beleg.Add(CONVERT.toText(DATA));
                 }
             }
 

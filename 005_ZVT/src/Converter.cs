@@ -17,7 +17,6 @@ namespace ZVT
             // odd digit is dropped by the integer division.
             byte[] values = new byte[pInput.Count() / 2];
 
-            string tempST = pInput;
             int i = 0;
             // The loop still visits the last odd digit; Substring(c, 2) then throws, so the input
             // must have an even number of hex digits.
@@ -25,7 +24,7 @@ namespace ZVT
             {
                 // Parsing in base 16 accepts upper and lower case digits; a non-hex pair such as
                 // "G1" throws a FormatException.
-                values[i] = Convert.ToByte(tempST.Substring(c, 2), 16);
+                values[i] = Convert.ToByte(pInput.Substring(c, 2), 16);
                 i++;
             }
             return values;

@@ -33,9 +33,9 @@ namespace ZVT
 
         public Rueckgabe Print(Rueckgabe rueck, string Speicherort)
         {
-            bool KunGefunden = false;
+            bool HaendlerGefunden = false;
 
-            bool HandGefunden = false;
+            bool KundeGefunden = false;
 
             bool DiaGefunden = false;
 
@@ -47,52 +47,52 @@ namespace ZVT
 
             bool DuplikatGefunden = false;
 
-            #region VariablenBelegEnde
+            #region VariablenBelegIndex
             // Starts empty on each call, so GetDateiname returns "" after Print.
             DATEINAME = "";
-            int BelegEnde = 0;
+            int IndexHaendler = 0;
             try
             {
                 // First throws when no line contains the marker, and the catch turns that into
-                // "not found" while BelegEnde stays 0. Each marker search below follows the same
+                // "not found" while IndexHaendler stays 0. Each marker search below follows the same
                 // pattern.
-                BelegEnde = rueck.Beleg.Select((s, i) => new { Str = s, Index = i }).Where(x => x.Str.Contains("H-Ä-N-D-L-E-R-B-E-L-E-G")).Select(x => x.Index).First();
-                KunGefunden = true;
+                IndexHaendler = rueck.Beleg.Select((s, i) => new { Str = s, Index = i }).Where(x => x.Str.Contains("H-Ä-N-D-L-E-R-B-E-L-E-G")).Select(x => x.Index).First();
+                HaendlerGefunden = true;
             }
             catch (Exception ex)
             {
-                KunGefunden = false;
+                HaendlerGefunden = false;
             }
 
-            int BelegEnde1 = 0;
+            int IndexDuplikat = 0;
 
             try
             {
-                BelegEnde1 = rueck.Beleg.Select((s, i) => new { Str = s, Index = i }).Where(x => x.Str.Contains("D-U-P-L-I-K-A-T")).Select(x => x.Index).First();
+                IndexDuplikat = rueck.Beleg.Select((s, i) => new { Str = s, Index = i }).Where(x => x.Str.Contains("D-U-P-L-I-K-A-T")).Select(x => x.Index).First();
                 DuplikatGefunden = true;
                 // Wenn das Druckbild ("Duplikat") gefunden wird ist der Beleg für den Händler in der Rückgabe
-                KunGefunden = false;
+                HaendlerGefunden = false;
             }
             catch (Exception ex)
             {
                 DuplikatGefunden = false;
             }
 
-            int BelegEnde2 = 0;
+            int IndexKunde = 0;
             try
             {
-                BelegEnde2 = rueck.Beleg.Select((s, i) => new { Str = s, Index = i }).Where(x => x.Str.Contains("-K-U-N-D-E-N-B-E-L-E-G-")).Select(x => x.Index).First();
-                HandGefunden = true;
+                IndexKunde = rueck.Beleg.Select((s, i) => new { Str = s, Index = i }).Where(x => x.Str.Contains("-K-U-N-D-E-N-B-E-L-E-G-")).Select(x => x.Index).First();
+                KundeGefunden = true;
             }
             catch (Exception ex)
             {
-                HandGefunden = false;
+                KundeGefunden = false;
             }
 
-            int BelegEnde3 = 0;
+            int IndexDiagnose = 0;
             try
             {
-                BelegEnde3 = rueck.Beleg.Select((s, i) => new { Str = s, Index = i }).Where(x => x.Str.Contains("Diagnose")).Select(x => x.Index).First();
+                IndexDiagnose = rueck.Beleg.Select((s, i) => new { Str = s, Index = i }).Where(x => x.Str.Contains("Diagnose")).Select(x => x.Index).First();
                 DiaGefunden = true;
             }
             catch (Exception ex)
@@ -100,10 +100,10 @@ namespace ZVT
                 DiaGefunden = false;
             }
 
-            int BelegEnde4 = 0;
+            int IndexSelfTest = 0;
             try
             {
-                BelegEnde4 = rueck.Beleg.Select((s, i) => new { Str = s, Index = i }).Where(x => x.Str.Contains("Systemdaten - Info")).Select(x => x.Index).First();
+                IndexSelfTest = rueck.Beleg.Select((s, i) => new { Str = s, Index = i }).Where(x => x.Str.Contains("Systemdaten - Info")).Select(x => x.Index).First();
                 SelfGefunden = true;
             }
             catch (Exception ex)
@@ -111,10 +111,10 @@ namespace ZVT
                 SelfGefunden = false;
             }
 
-            int BelegEnde5 = 0;
+            int IndexNachdruck = 0;
             try
             {
-                BelegEnde5 = rueck.Beleg.Select((s, i) => new { Str = s, Index = i }).Where(x => x.Str.Contains("U-M-S-A-T-Z")).Select(x => x.Index).First(); ;
+                IndexNachdruck = rueck.Beleg.Select((s, i) => new { Str = s, Index = i }).Where(x => x.Str.Contains("U-M-S-A-T-Z")).Select(x => x.Index).First();
                 NachdruckGefunden = true;
             }
             catch (Exception ex)
@@ -122,10 +122,10 @@ namespace ZVT
                 NachdruckGefunden = false;
             }
 
-            int BelegEnde6 = 0;
+            int IndexEndOfDay = 0;
             try
             {
-                BelegEnde6 = rueck.Beleg.Select((s, i) => new { Str = s, Index = i }).Where(x => x.Str.Contains("Kassen-")).Select(x => x.Index).First();
+                IndexEndOfDay = rueck.Beleg.Select((s, i) => new { Str = s, Index = i }).Where(x => x.Str.Contains("Kassen-")).Select(x => x.Index).First();
                 EodGefunden = true;
             }
             catch (Exception ex)
@@ -145,52 +145,52 @@ namespace ZVT
             #endregion
             // A missing marker leaves its index at 0, so the comparison decides which block comes
             // first. If both indices are equal, for example both 0, neither list is filled.
-            if (BelegEnde2 < BelegEnde)
+            if (IndexKunde < IndexHaendler)
             {
-                if (HandGefunden)
+                if (KundeGefunden)
                 {
                     // Take stops before the marker line, so the marker line starts the other list
                     // and is not part of this one.
-                    Kunde = rueck.Beleg.Take(BelegEnde).ToList();
+                    Kunde = rueck.Beleg.Take(IndexHaendler).ToList();
                 }
-                if (KunGefunden)
+                if (HaendlerGefunden)
                 {
                     // Skip keeps the marker line itself as the first line of this list.
-                    Haendler = rueck.Beleg.Skip(BelegEnde).ToList();
+                    Haendler = rueck.Beleg.Skip(IndexHaendler).ToList();
                 }
             }
-            else if (BelegEnde2 > BelegEnde)
+            else if (IndexKunde > IndexHaendler)
             {
-                if (HandGefunden)
+                if (KundeGefunden)
                 {
-                    Kunde = rueck.Beleg.Skip(BelegEnde2).ToList();
+                    Kunde = rueck.Beleg.Skip(IndexKunde).ToList();
                 }
-                if (KunGefunden)
+                if (HaendlerGefunden)
                 {
-                    Haendler = rueck.Beleg.Take(BelegEnde2).ToList();
+                    Haendler = rueck.Beleg.Take(IndexKunde).ToList();
                 }
             }
             if (DiaGefunden)
             {
                 // Diagnosis, SelfTest, Nachdruck, EndOfDay and Duplikat each run from their marker
                 // to the end of the print, so they can overlap each other and the lists above.
-                Diagnosis = rueck.Beleg.Skip(BelegEnde3).ToList();
+                Diagnosis = rueck.Beleg.Skip(IndexDiagnose).ToList();
             }
             if (SelfGefunden)
             {
-                SelfTest = rueck.Beleg.Skip(BelegEnde4).ToList();
+                SelfTest = rueck.Beleg.Skip(IndexSelfTest).ToList();
             }
             if (NachdruckGefunden)
             {
-                Nachdruck = rueck.Beleg.Skip(BelegEnde5).ToList();
+                Nachdruck = rueck.Beleg.Skip(IndexNachdruck).ToList();
             }
             if (EodGefunden)
             {
-                EndOfDay = rueck.Beleg.Skip(BelegEnde6).ToList();
+                EndOfDay = rueck.Beleg.Skip(IndexEndOfDay).ToList();
             }
             if (DuplikatGefunden)
             {
-                Duplikat = rueck.Beleg.Skip(BelegEnde1).ToList();
+                Duplikat = rueck.Beleg.Skip(IndexDuplikat).ToList();
             }
 
             // The short date and time strings depend on the current culture. Dots, slashes and

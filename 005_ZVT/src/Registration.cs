@@ -82,7 +82,7 @@ namespace ZVT
             if ((ACKNAK = TCP.Receive(3)) == null)
             {
                 return rueck;
-            };
+            }
 
             //Acknowledgement positiv
             if (ACKNAK.SequenceEqual(OK))
@@ -93,7 +93,7 @@ namespace ZVT
                     return rueck;
                 }
                 //E-Status-code
-                else if (true)
+                else
                 {
                     // The third byte of the 3-byte header is the length of the data that follows,
                     // e.g. header 06 1E 01 means one data byte.

@@ -20,11 +20,9 @@ namespace ZVT
 
         byte[] OK = new byte[] { 0x80, 0x00, 0x00 };
         byte[] COMPLETIONBYTE = new byte[] { 0x06, 0x0F };
-        byte[] FAILED = new byte[] { 0x06, 0x1E };
         byte[] STATUSINFORMATION = new byte[] { 0x04, 0x0F };
         byte[] ABORTBYTE = new byte[] { 0x06, 0xB6, 0x00 };
         byte[] TRANSACTIONFAILED = new byte[] { 0x06, 0x1E };
-        byte[] COMPLETIOTIONBYTE = new byte[] { 0x06, 0x0F };
         byte[] BELEGBYTE = new byte[] { 0x06, 0xD1 };
         byte[] SENDINTERMEDIATE = new byte[] { 0x84, 0x9C, 0x00};
         public Rueckgabe DoRepeatReceipt(TCPConnection pTcp, Converter pConvert, ErrorCodeList pErrorCodeList, byte[] pTerminalPassword, byte pMaxStatusInfo, byte pTimeout, Rueckgabe pRueck, string pPrintByEcr)
@@ -657,10 +655,10 @@ namespace ZVT
                 {
                     // Even when the terminal reports failure, the first data byte is looked up as
                     // the error code. Empty data falls back to the 0x01 entry.
-                    var error_Len = pErrorCodeList.ErrorMessages.Cast<ErrorCode>().Where(error => INFOBYTES.Length > 0 && error.ErrorByte == INFOBYTES[0]).Select(error => error.ErrorDescription);
-                    if (error_Len.Count() != 0)
+                    var errors = pErrorCodeList.ErrorMessages.Cast<ErrorCode>().Where(error => INFOBYTES.Length > 0 && error.ErrorByte == INFOBYTES[0]).Select(error => error.ErrorDescription);
+                    if (errors.Count() != 0)
                     {
-                        rueck.ERROR = error_Len.First();
+                        rueck.ERROR = errors.First();
                     }
                     else
                     {
@@ -699,7 +697,7 @@ namespace ZVT
                     }
                     // The completion header ends the loop. The closing OK after the loop
                     // acknowledges it.
-                    if (BELEGBYTES[0] == COMPLETIOTIONBYTE[0] && BELEGBYTES[1] == COMPLETIOTIONBYTE[1])
+                    if (BELEGBYTES[0] == COMPLETIONBYTE[0] && BELEGBYTES[1] == COMPLETIONBYTE[1])
                     {
                         COMPLETION = true;
                         rueck.BELEGCOMPLETE = true;
@@ -715,10 +713,10 @@ namespace ZVT
                             rueck.VORGANGSSTATUS = false;
                             return rueck;
                         }
-                        var error_Len = pErrorCodeList.ErrorMessages.Cast<ErrorCode>().Where(error => FAILEDBYTES.Length > 0 && error.ErrorByte == FAILEDBYTES[0]).Select(error => error.ErrorDescription);
-                        if (error_Len.Count() != 0)
+                        var errors = pErrorCodeList.ErrorMessages.Cast<ErrorCode>().Where(error => FAILEDBYTES.Length > 0 && error.ErrorByte == FAILEDBYTES[0]).Select(error => error.ErrorDescription);
+                        if (errors.Count() != 0)
                         {
-                            rueck.ERROR = error_Len.First();
+                            rueck.ERROR = errors.First();
                         }
                         else
                         {

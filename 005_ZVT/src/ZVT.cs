@@ -29,7 +29,7 @@ namespace ZVT
         private Authorization AUTH = new Authorization();
         private Reversal REVERSE = new Reversal();
         private Refund REFUND = new Refund();
-        private EndOfDay EOF = new EndOfDay();
+        private EndOfDay EOD = new EndOfDay();
         private Diagnosis DIAG = new Diagnosis();
         private ReprintReceipt REPRINT = new ReprintReceipt();
         private ErrorCodeList ERRORCODELISTE = new ErrorCodeList();
@@ -250,7 +250,7 @@ namespace ZVT
             AUTH = null;
             REVERSE = null;
             REFUND = null;
-            EOF = null;
+            EOD = null;
             DIAG = null;
             REPRINT = null;
 
@@ -267,7 +267,7 @@ namespace ZVT
             AUTH = new Authorization();
             REVERSE = new Reversal();
             REFUND = new Refund();
-            EOF = new EndOfDay();
+            EOD = new EndOfDay();
             DIAG = new Diagnosis();
             REPRINT = new ReprintReceipt();
             ERRORCODELISTE = new ErrorCodeList();
@@ -380,9 +380,8 @@ namespace ZVT
             // and the lowest bit is always 0. Each setting must be exactly "0" or "1".
             string configString = E_PRINTOUTVIAECRUSINGCOM + E_RFU + E_STARTADMINFUNCTIONONPT + E_AMOUNTINPUTONPTNOTPOSSIBLE + E_STATUSINFORMATION + E_PRINTADMINBYECR + E_PRINTBYECR + "0";
 
-            // The detour through a hex string yields the same value as the binary parse. With the
-            // defaults, "10110110" gives 0xB6, which is 182.
-            CONFIGBYTE = Convert.ToByte(Convert.ToString(Convert.ToInt32(configString, 2), 16), 16);
+            // With the defaults, "10110110" gives 0xB6, which is 182.
+            CONFIGBYTE = Convert.ToByte(configString, 2);
 
             Rueckgabe r = REG.DoRegistration(TCP, PASSWD, CONFIGBYTE, CURRENCYCODE, TERMINALID, ERRORCODELISTE);
 
@@ -418,9 +417,7 @@ namespace ZVT
             ComputeAmount();
             ComputeMaxStatusInfo();
 
-            Rueckgabe r = new Rueckgabe();
-
-            r = AUTH.SendTransaction(TCP, ERRORCODELISTE, CONVERTER, AMOUNT, CURRENCYCODE, TIMEOUT, MAXSTATUSINFO, E_PRINTBYECR);
+            Rueckgabe r = AUTH.SendTransaction(TCP, ERRORCODELISTE, CONVERTER, AMOUNT, CURRENCYCODE, TIMEOUT, MAXSTATUSINFO, E_PRINTBYECR);
 
             // While the receipt is incomplete, the receipt is requested again up to REPEATRECEIPT
             // + 1 times (2 with the value 1). Each attempt re-registers first and passes the
@@ -463,7 +460,7 @@ namespace ZVT
             //return status
             return ((r.VORGANGSSTATUS && r.SENDESTATUS).ToString() + ";" +
                 r.ERROR + ";" +
-                int.Parse((r.CARDTYPE[0] + r.CARDTYPE[1]).ToString()) + ";" +
+                (r.CARDTYPE[0] + r.CARDTYPE[1]) + ";" +
                 r.CARDNAME + ";" +
                 p.BELEGNAME_HAENDLER + ";" +
                 p.BELEGNAME_KUNDE + ";" +
@@ -527,8 +524,7 @@ namespace ZVT
 
             ComputeMaxStatusInfo();
 
-            Rueckgabe r = new Rueckgabe();
-            r = DIAG.DoDiagnosis(
+            Rueckgabe r = DIAG.DoDiagnosis(
                 TCP,
                 CONVERTER,
                 ERRORCODELISTE,
@@ -586,9 +582,7 @@ namespace ZVT
             // End of day sends no amount, so ComputeAmount is not needed here.
             ComputeMaxStatusInfo();
 
-            Rueckgabe r = new Rueckgabe();
-
-            r = EOF.DoEndOfDay(TCP, CONVERTER, ERRORCODELISTE, PASSWD, TIMEOUT, MAXSTATUSINFO, E_PRINTBYECR);
+            Rueckgabe r = EOD.DoEndOfDay(TCP, CONVERTER, ERRORCODELISTE, PASSWD, TIMEOUT, MAXSTATUSINFO, E_PRINTBYECR);
 
             for (int i = 0; r.BELEGCOMPLETE == false && i <= REPEATRECEIPT; i++)
             {
@@ -637,10 +631,8 @@ namespace ZVT
                 return status;
             }
 
-            Rueckgabe r = new Rueckgabe();
-
             // Logout produces no receipt, so there is no repeat loop and nothing is printed.
-            r = LOUT.DoLogOut(TCP);
+            Rueckgabe r = LOUT.DoLogOut(TCP);
 
             if (r.SENDESTATUS == true && r.VORGANGSSTATUS == false && r.ERROR == "")
             {
@@ -667,11 +659,9 @@ namespace ZVT
             ComputeAmount();
             ComputeMaxStatusInfo();
 
-            Rueckgabe r = new Rueckgabe();
-
             // The refund reuses the amount packing from ComputeAmount, so E_AMOUNT follows the
             // same digit rules as for a payment.
-            r = REFUND.DoRefund(TCP, CONVERTER, PASSWD, AMOUNT, CURRENCYCODE, MAXSTATUSINFO, TIMEOUT, ERRORCODELISTE, E_PRINTBYECR);
+            Rueckgabe r = REFUND.DoRefund(TCP, CONVERTER, PASSWD, AMOUNT, CURRENCYCODE, MAXSTATUSINFO, TIMEOUT, ERRORCODELISTE, E_PRINTBYECR);
 
             for (int i = 0; r.BELEGCOMPLETE == false && i <= REPEATRECEIPT; i++)
             {
@@ -728,9 +718,7 @@ namespace ZVT
             ComputeReceiptNumber();
             ComputeMaxStatusInfo();
 
-            Rueckgabe r = new Rueckgabe();
-
-            r = REVERSE.DoReversal(TCP, CONVERTER, PASSWD, RECEIPTNUMBER, TIMEOUT, MAXSTATUSINFO, ERRORCODELISTE, E_PRINTBYECR);
+            Rueckgabe r = REVERSE.DoReversal(TCP, CONVERTER, PASSWD, RECEIPTNUMBER, TIMEOUT, MAXSTATUSINFO, ERRORCODELISTE, E_PRINTBYECR);
 
             for (int i = 0; r.BELEGCOMPLETE == false && i <= REPEATRECEIPT; i++)
             {
@@ -786,8 +774,7 @@ namespace ZVT
             ComputeReceiptFromTo();
             ComputeMaxStatusInfo();
 
-            Rueckgabe r = new Rueckgabe();
-            r = REPRINT.DoReprintReceipt(TCP, CONVERTER, ERRORCODELISTE, PASSWD, RECEIPTFROM, RECEIPTTO, MAXSTATUSINFO, TIMEOUT, E_PRINTBYECR);
+            Rueckgabe r = REPRINT.DoReprintReceipt(TCP, CONVERTER, ERRORCODELISTE, PASSWD, RECEIPTFROM, RECEIPTTO, MAXSTATUSINFO, TIMEOUT, E_PRINTBYECR);
 
             for (int i = 0; r.BELEGCOMPLETE == false && i <= REPEATRECEIPT; i++)
             {
